@@ -76,7 +76,7 @@ Public Class WebSecurityTokenRepository
 
             Try
 
-                path = tokenDir.FullName & "\" & tokenFile.ToString
+                path = tokenDir.FullName & "\" & tokenFile.Name
                 lastModified = File.GetLastWriteTime(path)
                 ' DateDiff counts whole hour boundaries crossed, so a file must be more than 336
                 ' hours (24 * 14) old to be purged.

@@ -205,7 +205,8 @@ Err_Handle:
                     End If
                 Case ME_PROPTYPE_DWORD
                     If (lpResultSize > 1) Then
-
+                        VB_DirectoryEntry_GetProperty = Runtime.InteropServices.Marshal.ReadInt32(New System.IntPtr(lpResult))
+                        Success = StoreItem_FreeProperty(lpResult)
                     End If
                 Case ME_PROPTYPE_QPSTRING
                     If lpResultSize > 1 Then

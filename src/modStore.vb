@@ -1,6 +1,7 @@
 Imports CylaTia.Administration
 Imports System.Runtime.InteropServices
-Public Module modStore
+Namespace CylaTia
+Public Module Common
     ''' <summary>
     ''' Field order and each SizeConst set the memory layout handed to the native library. The
     ''' strings are fixed-length buffers inline in the structure, so their sizes must match what the
@@ -158,6 +159,13 @@ L0:
     End Function
 
     ''' <summary>
+    ''' The bytes read as text in the given charset, for example UTF-8.
+    ''' </summary>
+    Public Function MakeUTF8ResponseString(ByVal bBytes() As Byte, ByVal sCharset As String) As String
+        Return System.Text.Encoding.GetEncoding(sCharset).GetString(bBytes)
+    End Function
+
+    ''' <summary>
     ''' Creates or overwrites _CHANGE.DTY. FolderIsDirty only tests that this file exists, so the
     ''' text written is never read. Errors are skipped, in which case no marker is left.
     ''' </summary>
@@ -181,3 +189,4 @@ L0:
     End Sub
 
 End Module
+End Namespace

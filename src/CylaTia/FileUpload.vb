@@ -46,7 +46,7 @@ Public Class FileUpload
             Dim s As String
             s = nameValue
             s = Replace(nameValue, vbLf, "")
-            If InStr(s, "\", TextCompare) > 0 Then
+            If InStr(s, "\", CompareMethod.Text) > 0 Then
                 psSaveAs = VB6GetFilenameOnly(s)
                 Path = VB6GetFilePath(s)
             Else

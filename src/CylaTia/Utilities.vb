@@ -419,7 +419,7 @@ Namespace CylaTia
             hasletter = AdminOptions.GetPasswordPolicy_HasLetter()
             hassymbol = AdminOptions.GetPasswordPolicy_HasSymbol()
 
-            Dim sLanguage As String = "ën"
+            Dim sLanguage As String = "en"
             If Not String.IsNullOrEmpty(sLang) Then sLanguage = sLang
             Dim tm As New LanguageTokens(RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Application Directory", "", "") & "\Webmail-Mondo.net-tokens-" & sLanguage & ".map", False)
 

@@ -101,7 +101,7 @@ Namespace CylaTia.Clients.WebAdmin
                         ElseIf AdminOptions.PasswordPolicyStatus() Then
                             ' The policy message only reaches the caller when sErrorInfo was
                             ' passed as a non-Nothing value, such as "".
-                            Dim passwordpolicyfailure As String = Utilities.PasswordPassesPolicy(Details.sPassword, Details.sMailbox, oLogin.UserName, sLanguage)
+                            Dim passwordpolicyfailure As String = Utilities.PasswordPassesPolicy(Details.sPassword, Details.sAccount, Details.sMailbox, sLanguage)
                             If Not String.IsNullOrEmpty(passwordpolicyfailure) Then
                                 'Password policy fail
                                 If sErrorInfo IsNot Nothing Then sErrorInfo = passwordpolicyfailure

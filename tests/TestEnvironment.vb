@@ -1,0 +1,46 @@
+Imports Microsoft.Win32
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Gives each test its own configuration, application and mail root directories, with the
+''' registry values under SOFTWARE\CylaTia\CylaTia pointed at them, and the stand-in's edition
+''' back at Unknown.
+''' </summary>
+Public MustInherit Class TestEnvironment
+    Implements IDisposable
+
+    Protected Const PRODUCT_KEY As String = "SOFTWARE\CylaTia\CylaTia"
+    Protected Const OPTIONS_KEY As String = "SOFTWARE\CylaTia\CylaTia\Services\WebAdmin\Options"
+    Protected ReadOnly Root As String = IO.Path.Combine(IO.Path.GetTempPath(), "cylatia-" & Guid.NewGuid().ToString("N"))
+    Protected ReadOnly ConfigDir As String = Root & "/config"
+    Protected ReadOnly AppDir As String = Root & "/app"
+    Protected ReadOnly MailRoot As String = Root & "/mail"
+
+    Protected Sub New()
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\CylaTia", False)
+        For Each sDir As String In {ConfigDir, AppDir, MailRoot}
+            IO.Directory.CreateDirectory(sDir)
+        Next
+        SetValue(PRODUCT_KEY, "Configuration Directory", ConfigDir)
+        SetValue(PRODUCT_KEY, "Application Directory", AppDir)
+        SetValue(PRODUCT_KEY, "Mail Root", MailRoot)
+        CylaTia.Administration.Licensing.Edition = CylaTia.Administration.Licensing.ProductEdition.Unknown
+    End Sub
+
+    Protected Shared Sub SetValue(ByVal Key As String, ByVal Name As String, ByVal Value As Object)
+        Using oKey As RegistryKey = Registry.LocalMachine.CreateSubKey(Key)
+            oKey.SetValue(Name, Value)
+        End Using
+    End Sub
+
+    Protected Shared Sub WriteLines(ByVal Path As String, ParamArray Lines() As String)
+        IO.File.WriteAllLines(Path, Lines)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\CylaTia", False)
+        IO.Directory.Delete(Root, True)
+    End Sub
+
+End Class
