@@ -1,4 +1,6 @@
 Imports Microsoft.Win32
+Imports System.Web
+Imports System.Web.SessionState
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -32,6 +34,23 @@ Public MustInherit Class TestEnvironment
         Using oKey As RegistryKey = Registry.LocalMachine.CreateSubKey(Key)
             oKey.SetValue(Name, Value)
         End Using
+    End Sub
+
+    ''' <summary>A session as the login page leaves it: AUTH_RIGHTS and AUTH_ACCOUNT, each unless Nothing.</summary>
+    Protected Shared Function NewSession(ByVal Rights As String, ByVal Account As String) As HttpSessionState
+        Dim oContext As New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New IO.StringWriter()))
+        SessionStateUtility.AddHttpSessionStateToContext(oContext, New HttpSessionStateContainer("session", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        If Rights IsNot Nothing Then oContext.Session("AUTH_RIGHTS") = Rights
+        If Account IsNot Nothing Then oContext.Session("AUTH_ACCOUNT") = Account
+        Return oContext.Session
+    End Function
+
+    Protected Shared Sub SetOption(ByVal Account As String, ByVal Name As String, ByVal Value As String)
+        Call New AdminOptions().SetSystemOption("1", Account, Name, Value)
+    End Sub
+
+    Protected Shared Sub SetEdition(ByVal Edition As CylaTia.Administration.Licensing.ProductEdition)
+        CylaTia.Administration.Licensing.Edition = Edition
     End Sub
 
     Protected Shared Sub WriteLines(ByVal Path As String, ParamArray Lines() As String)
