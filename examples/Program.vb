@@ -1,6 +1,3 @@
-Imports CylaTia.Advertising
-Imports CylaTia.Clients.WebAdmin
-
 ''' <summary>
 ''' Points the registry at a directory of its own, creates a postoffice, a mailbox in it and a
 ''' campaign with one banner, and prints what the library reports back.

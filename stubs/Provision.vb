@@ -1,6 +1,5 @@
 ' Stand-in for the mail server's administration API (see README): provisioning of postoffices
 ' and removal of mailboxes, over the records of Record.vb.
-Imports CylaTia.Administration
 
 Namespace CylaTia.Provision
 

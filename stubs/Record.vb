@@ -1,5 +1,4 @@
 ' Stand-in for the mail server's administration API (see README): how its records are kept.
-Imports System.Collections.Generic
 
 Namespace CylaTia.Administration
 

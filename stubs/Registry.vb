@@ -1,8 +1,5 @@
 ' Stand-in for the mail server's administration API (see README): registry, configuration,
 ' library and edition helpers, written for the web administration library's tests and example.
-Imports Microsoft.Win32
-
-<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Tests")>
 
 Namespace CylaTia.Administration
 

@@ -1,5 +1,4 @@
 ' Stand-in for the mail server's administration API (see README): the store of system messages.
-Imports CylaTia.Administration
 
 Namespace CylaTia.SystemMessages
 

@@ -1,5 +1,3 @@
-Imports CylaTia.Advertising
-
 ''' <summary>Job 8: campaigns.</summary>
 Public Class CampaignTests
     Inherits TestEnvironment

@@ -1,6 +1,3 @@
-Imports CylaTia.Clients.WebAdmin
-Imports Edition = CylaTia.Administration.Licensing.ProductEdition
-
 ''' <summary>Job 1: feature switches and site settings.</summary>
 Public Class SiteSettingsTests
     Inherits TestEnvironment
@@ -163,7 +160,7 @@ Public Class PermissionsTests
         Account.Create("acme", "acme.com", "Admin#2026")
         Assert.False(f.CanAddMailbox("acme", "sysadmin"))
         Assert.False(Features.CanEditMailboxes("acme", "SYSADMIN"))
-        SetEdition(Edition.Enterprise)
+        SetEdition(ProductEdition.Enterprise)
         Assert.True(f.CanAddMailbox("acme", "sysadmin"))
         Assert.True(Features.CanEditMailboxes("acme", "SYSADMIN"))
         Assert.False(f.CanAddMailbox("acme", "ADMIN"))
@@ -257,7 +254,7 @@ Public Class SessionRightsTests
         Assert.True(Features.FeatureIsPermitted("DKIMManagement", oAdmin, False))
         SetOption("acme", "WebAdmin-CanEditDirectoryEntries", "1")
         Assert.False(Features.FeatureIsPermitted("Directory", oAdmin, False))
-        SetEdition(Edition.Enterprise)
+        SetEdition(ProductEdition.Enterprise)
         Assert.True(Features.FeatureIsPermitted("Directory", oAdmin, False))
     End Sub
 
@@ -270,10 +267,10 @@ Public Class SessionRightsTests
         Assert.True(Features.FeatureIsAdvertised("Mailboxes", oSysadmin))
         Assert.False(Features.ServerAdminMenuEnabled(oSysadmin))
         Assert.False(Features.ServerUsageMenuEnabled(oSysadmin))
-        SetEdition(Edition.Standard)
+        SetEdition(ProductEdition.Standard)
         Assert.False(Features.ServerAdminMenuEnabled(oSysadmin))
         Assert.True(Features.FeatureIsPermitted("ServerUsageMenu", oSysadmin, True))
-        SetEdition(Edition.Enterprise)
+        SetEdition(ProductEdition.Enterprise)
         Assert.True(Features.FeatureIsAdvertised("Campaigns", oSysadmin))
         Assert.True(Features.FeatureIsPermitted("ServerAdminMenu", oSysadmin, True))
         Assert.False(Features.ServerAdminMenuEnabled(NewSession("ADMIN", "acme")))
@@ -296,14 +293,14 @@ Public Class EditionTests
         Assert.False(Features.IsProfessionalOrGreaterInstalled())
         Assert.Equal(0L, Features.GetDistributionsEnabled())
         Assert.Equal(0L, Features.SMSAddressListEnabled())
-        SetEdition(Edition.Standard)
+        SetEdition(ProductEdition.Standard)
         Assert.False(Features.IsEnterpriseInstalled())
         Assert.True(Features.IsProfessionalOrGreaterInstalled())
-        SetEdition(Edition.Professional)
+        SetEdition(ProductEdition.Professional)
         Assert.True(Features.IsEnterpriseInstalled())
         Assert.Equal(1L, Features.GetDistributionsEnabled())
         Assert.Equal(1L, Features.SMSAddressListEnabled())
-        SetEdition(Edition.Service)
+        SetEdition(ProductEdition.Service)
         Assert.False(Features.IsEnterpriseInstalled())
         Assert.False(Features.IsProfessionalOrGreaterInstalled())
     End Sub

@@ -1,5 +1,3 @@
-Imports System.Web
-
 ''' <summary>Job 19: form validation and page scripts.</summary>
 Public Class PageScriptsTests
     Inherits TestEnvironment

@@ -1,6 +1,3 @@
-Imports CylaTia.Clients.WebAdmin
-Imports LoginResult = CylaTia.Clients.WebAdmin.User.LoginResult
-
 ''' <summary>Job 10: postoffice provisioning.</summary>
 Public Class AccountTests
     Inherits TestEnvironment
@@ -58,10 +55,10 @@ Public Class UserTests
         Assert.True(oSms.SMSAddressExists("acme", "", "jane@acme.org"))
         Assert.Equal(4L, User.Create(Jane()))
 
-        Assert.Equal(LoginResult.Success, User.ChangePassword("jane", "acme", "", "New#2026"))
+        Assert.Equal(User.LoginResult.Success, User.ChangePassword("jane", "acme", "", "New#2026"))
         Assert.Equal(1L, User.Remove("jane", "acme"))
         Assert.False(oSms.SMSAddressExists("acme", "", "jane@acme.org"))
-        Assert.Equal(LoginResult.LoginNotFound, User.ChangePassword("jane", "acme", "", "New#2026"))
+        Assert.Equal(User.LoginResult.LoginNotFound, User.ChangePassword("jane", "acme", "", "New#2026"))
         Assert.Equal(0L, User.Remove("jane", "acme"))
     End Sub
 
@@ -86,16 +83,16 @@ Public Class UserTests
         Assert.Contains("[ME_TXT-Notincludeyourpostofficename]", sProblem)
         Assert.Equal(20L, User.Create(Jane("Jane1")))
         Assert.Equal(0L, User.Create(Jane("Mosaic#2026")))
-        Assert.Equal(LoginResult.PasswordDoesNotSatisfyPolicy, User.ChangePassword("jane", "acme", "", "short"))
-        Assert.Equal(LoginResult.Success, User.ChangePassword("jane", "acme", "", "Longer#2026"))
+        Assert.Equal(User.LoginResult.PasswordDoesNotSatisfyPolicy, User.ChangePassword("jane", "acme", "", "short"))
+        Assert.Equal(User.LoginResult.Success, User.ChangePassword("jane", "acme", "", "Longer#2026"))
     End Sub
 
     <Fact>
     Public Sub ChangePasswordReportsTheLastFailedCheck()
-        Assert.Equal(LoginResult.PasswordContainsInvalidCharacters, User.ChangePassword("jane", "acme", "", "a" & vbCr & "b"))
-        Assert.Equal(LoginResult.PasswordCannotBeBlank, User.ChangePassword("jane", "acme", "", ""))
-        Assert.Equal(LoginResult.InvalidLoginName, User.ChangePassword("", "acme", "", ""))
-        Assert.Equal(LoginResult.InvalidPostoffice, User.ChangePassword("", "", "", ""))
+        Assert.Equal(User.LoginResult.PasswordContainsInvalidCharacters, User.ChangePassword("jane", "acme", "", "a" & vbCr & "b"))
+        Assert.Equal(User.LoginResult.PasswordCannotBeBlank, User.ChangePassword("jane", "acme", "", ""))
+        Assert.Equal(User.LoginResult.InvalidLoginName, User.ChangePassword("", "acme", "", ""))
+        Assert.Equal(User.LoginResult.InvalidPostoffice, User.ChangePassword("", "", "", ""))
     End Sub
 
     <Fact>

@@ -1,7 +1,3 @@
-Imports Microsoft.Win32
-Imports System.Web
-Imports System.Web.SessionState
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

@@ -1,5 +1,3 @@
-Imports System.Web
-
 ''' <summary>Job 21: string, path, date and address-list helpers.</summary>
 Public Class StringHelpersTests
     Inherits TestEnvironment

@@ -1,5 +1,3 @@
-Imports System.Collections.Generic
-
 Namespace CylaTia
 ''' <summary>
 ''' Reads a language token map: one token a line, the token as the code writes it (for example
