@@ -31,8 +31,9 @@ Namespace CylaTia.Administration
 
         Friend Shared Function Load(ByVal Kind As String) As List(Of String())
             Dim oRows As New List(Of String())
-            If IO.File.Exists(FilePath(Kind)) Then
-                For Each sLine As String In IO.File.ReadAllLines(FilePath(Kind))
+            Dim sPath As String = FilePath(Kind)
+            If IO.File.Exists(sPath) Then
+                For Each sLine As String In IO.File.ReadAllLines(sPath)
                     If sLine.Length > 0 Then oRows.Add(sLine.Split(CChar(vbTab)))
                 Next
             End If
