@@ -2,8 +2,6 @@
 Public Class AdminOptionsTests
     Inherits TestEnvironment
 
-    Private Const AUTH_KEY As String = "SOFTWARE\CylaTia\CylaTia\Providers\Authentication"
-
     <Fact>
     Public Sub ReadsRegistryOptionsAndKeepsSystemOptions()
         Dim o As New AdminOptions

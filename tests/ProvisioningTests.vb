@@ -31,8 +31,6 @@ End Class
 Public Class UserTests
     Inherits TestEnvironment
 
-    Private Const AUTH_KEY As String = "SOFTWARE\CylaTia\CylaTia\Providers\Authentication"
-
     Public Sub New()
         Account.Create("acme", "acme.com acme.org", "Admin#2026")
         SetOption("acme", "WebAdmin-DefaultMailboxSize", "500")

@@ -42,7 +42,7 @@ Public Class EncodingTests
         modEncoding.iFolderEncodingMode = -1
         Assert.False(modEncoding.UseFolderEncoding())
         Assert.Equal("Café & Co", modEncoding.RFC3501_EncodeMailbox("Café & Co"))
-        SetValue("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Folder Encoding Mode", 1)
+        SetValue(WEBMAIL_KEY, "Folder Encoding Mode", 1)
         Assert.False(modEncoding.UseFolderEncoding())
         modEncoding.iFolderEncodingMode = -1
         Try
@@ -80,7 +80,7 @@ Public Class MailStoreTests
         IO.File.WriteAllText(Inbox & "/_INDEX.XML", "<index/>")
         Assert.Equal(1, Common.FolderIsDirty("acme", "jane", "", "\Inbox"))
 
-        SetValue("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Index Files Enabled", 1)
+        SetValue(WEBMAIL_KEY, "Index Files Enabled", 1)
         Assert.Equal(1, Common.IndexFilesEnabled())
         Assert.Equal(0, Common.FolderIsDirty("acme", "jane", "", "\Inbox"))
         Common.MakeFolderDirty("acme", "jane", "", "\Inbox")
@@ -90,7 +90,7 @@ Public Class MailStoreTests
 
     <Fact>
     Public Sub StaysUnderTheMailRootAndFallsBack()
-        SetValue("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Index Files Enabled", 1)
+        SetValue(WEBMAIL_KEY, "Index Files Enabled", 1)
         IO.File.WriteAllText(Root & "/_INDEX.XML", "<index/>")
         Common.MakeFolderDirty("..", "..", "", "")
         Assert.False(IO.File.Exists(Root & "/_CHANGE.DTY"))

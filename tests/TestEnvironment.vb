@@ -10,6 +10,8 @@ Public MustInherit Class TestEnvironment
 
     Protected Const PRODUCT_KEY As String = "SOFTWARE\CylaTia\CylaTia"
     Protected Const OPTIONS_KEY As String = "SOFTWARE\CylaTia\CylaTia\Services\WebAdmin\Options"
+    Protected Const WEBMAIL_KEY As String = "SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options"
+    Protected Const AUTH_KEY As String = "SOFTWARE\CylaTia\CylaTia\Providers\Authentication"
     Protected ReadOnly Root As String = IO.Path.Combine(IO.Path.GetTempPath(), "cylatia-" & Guid.NewGuid().ToString("N"))
     Protected ReadOnly ConfigDir As String = Root & "/config"
     Protected ReadOnly AppDir As String = Root & "/app"

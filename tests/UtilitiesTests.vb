@@ -73,8 +73,6 @@ End Class
 Public Class PasswordPolicyTests
     Inherits TestEnvironment
 
-    Private Const AUTH_KEY As String = "SOFTWARE\CylaTia\CylaTia\Providers\Authentication"
-
     Public Sub New()
         SetValue(AUTH_KEY, "Minimum Password Length", 8)
         SetValue(AUTH_KEY, "Password Policy Mixed Case", 1)
