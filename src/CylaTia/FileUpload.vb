@@ -18,6 +18,20 @@ Public Class FileUpload
     Dim psError As String
     Private Const TextCompare As Short = 1
 
+    Public Sub New()
+        If System.Web.HttpContext.Current Is Nothing Then Exit Sub
+        poSavedRequest = System.Web.HttpContext.Current.Request
+        Dim sKey As String
+        For Each sKey In poSavedRequest.Form.Keys
+            FormDetails.Add(sKey, poSavedRequest.Form(sKey))
+            FormDetails.Increment()
+        Next
+        If poSavedRequest.Files.Count > 0 Then
+            psUserFileName = poSavedRequest.Files(0).FileName
+            pbytArrContents = New System.IO.BinaryReader(poSavedRequest.Files(0).InputStream).ReadBytes(poSavedRequest.Files(0).ContentLength)
+        End If
+    End Sub
+
     Public Property Path() As String
         Get
             Dim sFilename As String = ""
@@ -81,7 +95,7 @@ Public Class FileUpload
 
     Private Function GetDefaultPath() As String
         Dim dp As String
-        dp = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.CodeBase)
+        dp = System.IO.Path.GetDirectoryName(New System.Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase).LocalPath)
         If Right(dp, 1) <> "\" Then
             dp = dp & "\"
         End If
@@ -202,6 +216,8 @@ Public Class FileUpload
         sSaveFilePath = ""
         On Error GoTo HandleError
         lFreeFile = FreeFile()
+        pbNoFileName = (psSaveAs = "" And GetFilename(psUserFileName) = "")
+        pbNoFileContents = (pbytArrContents Is Nothing OrElse pbytArrContents.Length = 0)
         If pbNoFileName Then
             psError = "No File was Uploaded"
             Exit Function
