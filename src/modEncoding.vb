@@ -52,7 +52,7 @@ Public Module modEncoding
         Dim tmp As String
         ' FIX THE CONTROL CHARACTERS FIRST
         tmp = Replace(InString, ":", ";colon;")
-        tmp = Replace(InString, "&", ";amp;")
+        tmp = Replace(tmp, "&", ";amp;")
         tmp = Replace(tmp, "@", ";at;")
         tmp = Replace(tmp, "<", ";lt;")
         tmp = Replace(tmp, ">", ";gt;")
@@ -61,7 +61,7 @@ Public Module modEncoding
     Public Function UnEncodeXMLString(ByRef InString As String) As String
         Dim tmp As String
         tmp = Replace(InString, ";colon;", ":")
-        tmp = Replace(InString, ";amp;", "&")
+        tmp = Replace(tmp, ";amp;", "&")
         tmp = Replace(tmp, ";at;", "@")
         tmp = Replace(tmp, ";lt;", "<")
         tmp = Replace(tmp, ";gt;", ">")
@@ -215,7 +215,7 @@ Public Module modEncoding
 
     End Function
     ''' <summary>
-    ''' Only Q-encoded words are decoded. sHeaderCharset is passed ByRef and ends up holding the
+    ''' Q- and B-encoded words are decoded. sHeaderCharset is passed ByRef and ends up holding the
     ''' charset of the last encoded word seen. A header with no "=?" is returned trimmed.
     ''' </summary>
     Public Function DecodeMIMEHeader(ByRef sHeader As String, ByRef sHeaderCharset As String) As String
@@ -259,13 +259,13 @@ Public Module modEncoding
             If nStart > nInnerStart Then
 
                 ' First, get the charset and encoding
-                sAnd = LCase(AdminErrors.MimeHelpers.GetSplitPart(sWork, "?", 2))
+                sAnd = LCase(AdminErrors.MimeHelpers.GetSplitPart(Mid(sWork, nInnerStart), "?", 2))
                 ' The lowercased charset is written back to the caller's variable through ByRef.
                 sHeaderCharset = sAnd
 
-                sEncoding = LCase(AdminErrors.MimeHelpers.GetSplitPart(sWork, "?", 3))
+                sEncoding = LCase(AdminErrors.MimeHelpers.GetSplitPart(Mid(sWork, nInnerStart), "?", 3))
 
-                sData = AdminErrors.MimeHelpers.GetSplitPart(sWork, "?", 4)
+                sData = AdminErrors.MimeHelpers.GetSplitPart(Mid(sWork, nInnerStart), "?", 4)
 
                 If (nStart = nInnerStart - 1 + 4 + Len(sAnd) + Len(sEncoding)) Then
                     nStart = InStr(nStart + 1, sWork, "?=")
@@ -293,9 +293,12 @@ Public Module modEncoding
                     sOut = sOut & Left(sWork, nInnerStart - 1) & sOut1
 
                 Else
-                    ' B and any other encoding keep the payload text as it stands.
+                    ' B payloads are base64; any other encoding keeps the payload text as it stands.
                     If UCase(sEncoding) = "B" Then
-                        sOut = sOut & Left(sWork, nInnerStart - 1) & sData
+                        ' Under Resume Next, a payload that is not base64 is kept as it stands.
+                        sOut1 = sData
+                        sOut1 = LocalizeStringToUTFString(sAnd, Convert.FromBase64String(sData))
+                        sOut = sOut & Left(sWork, nInnerStart - 1) & sOut1
                     Else
                         sOut = sOut & Left(sWork, nInnerStart - 1) & sData
                     End If
@@ -481,7 +484,7 @@ Public Module modEncoding
         For nLoop = 1 To nLen
             ' Strings index from zero, while the loop counts from 1.
             nCharVal = AscW(Str(nLoop - 1))
-            If (nCharVal = Asc("&")) Then
+            If (nCharVal = Asc("&")) And Not base64Mode Then
                 RFC3501_EncodeMailbox = RFC3501_EncodeMailbox & "&-"
             Else
                 ' Base64!
@@ -497,7 +500,7 @@ Public Module modEncoding
                         base64Mode = False
                     End If
 
-                    RFC3501_EncodeMailbox = RFC3501_EncodeMailbox & Chr(nCharVal)
+                    RFC3501_EncodeMailbox = RFC3501_EncodeMailbox & Replace(Chr(nCharVal), "&", "&-")
 
                 End If
 

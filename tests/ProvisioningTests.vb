@@ -46,7 +46,7 @@ Public Class UserTests
         Assert.Equal({"[SMTP:jane@acme.com]", "[SMTP:jane@acme.org]"}, oJane.AddressMaps.ToArray())
         Assert.Equal(0L, User.Create(oJane))
         For Each sFolder As String In {"Inbox", "Sent Items", "Drafts", "Deleted Items", "Junk E-mail"}
-            Assert.True(IO.Directory.Exists(MailRoot & "/acme/mailroot/jane/" & sFolder), sFolder)
+            Assert.True(IO.Directory.Exists(MailRoot & "/acme/MAILROOT/jane/" & sFolder), sFolder)
         Next
         ' The addresses now deliver to the mailbox, so the same address is not mapped again.
         Dim oSms As New SMSAddress

@@ -13,6 +13,10 @@ Public Class EncodingTests
         Assert.Equal("utf-8", sCharset)
         Assert.Equal("Café", modEncoding.DecodeMIMEHeader("=?iso-8859-1?Q?Caf=E9?=", sCharset))
         Assert.Equal("no words", modEncoding.DecodeMIMEHeader("  no words ", sCharset))
+        Assert.Equal("Entwürfe", modEncoding.DecodeMIMEHeader("=?UTF-8?B?RW50d8O8cmZl?=", sCharset))
+        Assert.Equal("Grüße", modEncoding.DecodeMIMEHeader("=?ISO-8859-1?B?R3L832U=?=", sCharset))
+        Assert.Equal("Why? Café", modEncoding.DecodeMIMEHeader("Why? =?UTF-8?Q?Caf=C3=A9?=", sCharset))
+        Assert.Equal("utf-8", sCharset)
         Assert.Equal("Cé€", modEncoding.LocalizeStringToUTFString("iso-8859-1", New Byte() {&H43, &HE9, &H80}))
         Assert.Equal(New Byte() {1, 2}, modEncoding.LocalizeStringToByteArray("no-such-charset", New Byte() {1, 2}))
     End Sub
@@ -24,6 +28,8 @@ Public Class EncodingTests
         Assert.Equal("it&#39;s", modEncoding.EncodeJSSafeString("it's"))
         Assert.Equal("a;amp;b;at;c;lt;d;gt;", modEncoding.EncodeXMLString("a&b@c<d>"))
         Assert.Equal("a&b@c<d>", modEncoding.UnEncodeXMLString("a;amp;b;at;c;lt;d;gt;"))
+        Assert.Equal("mailto;colon;x;at;y", modEncoding.EncodeXMLString("mailto:x@y"))
+        Assert.Equal("mailto:x@y", modEncoding.UnEncodeXMLString("mailto;colon;x;at;y"))
         Assert.Equal("00042", modEncoding.ZeroPrefixString("42", 5))
         Assert.Equal("123456", modEncoding.ZeroPrefixString("123456", 5))
         Dim oDoc As New Xml.XmlDocument
@@ -49,6 +55,8 @@ Public Class EncodingTests
             Assert.True(modEncoding.UseFolderEncoding())
             Assert.Equal("Caf&AOk- &- Co", modEncoding.RFC3501_EncodeMailbox("Café & Co"))
             Assert.Equal("&AOk-t&AOk-", modEncoding.RFC3501_EncodeMailbox("été"))
+            Assert.Equal("Caf&AOk-&-Co", modEncoding.RFC3501_EncodeMailbox("Café&Co"))
+            Assert.Equal("Café&Co", modEncoding.RFC3501_DecodeMailbox("Caf&AOk-&-Co"))
             Assert.Equal("Café & Co", modEncoding.RFC3501_DecodeMailbox("Caf&AOk- &- Co"))
             Assert.Equal("été", modEncoding.RFC3501_DecodeMailbox("&AOk-t&AOk-"))
             Assert.Equal("&AOk", modEncoding.RFC3501_DecodeMailbox("&AOk"))
@@ -64,15 +72,12 @@ End Class
 Public Class MailStoreTests
     Inherits TestEnvironment
 
-    Private ReadOnly Inbox As String
-
-    Public Sub New()
-        Inbox = MailRoot & "/acme/MAILROOT/jane/Inbox"
-        IO.Directory.CreateDirectory(Inbox)
-    End Sub
+    Private ReadOnly Inbox As String = MailRoot & "/acme/MAILROOT/jane/Inbox"
 
     <Fact>
     Public Sub MarksAndChecksDirtyFolders()
+        Account.Create("acme", "acme.com", "Admin#2026")
+        Assert.Equal(0L, User.Create(New UserObject("jane", "acme", "Jane#2026", "USER", 1, False, "", False, 0, True, True)))
         Assert.Equal(MailRoot, Common.GetMailRoot())
         Assert.Equal(0, Common.IndexFilesEnabled())
         Common.MakeFolderDirty("acme", "jane", "", "\Inbox")

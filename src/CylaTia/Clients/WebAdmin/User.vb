@@ -197,12 +197,12 @@ Namespace CylaTia.Clients.WebAdmin
                                         End If
 
                                         'Mailbox added successfully - now add the physical directories
-                                        Dim FolderBase As String = Common.GetMailRoot() & "\" & oMailbox.Postoffice & "\mailroot\" & Details.sMailbox
+                                        Dim FolderBase As String = Common.GetMailRoot() & "\" & oMailbox.Postoffice & "\MAILROOT\" & Details.sMailbox
 
                                         ' An error while creating folders is caught and not
                                         ' reported. The login and mailbox remain, and the function
                                         ' still returns 0. For "acme" and "jane" the folders go
-                                        ' under the mail root at acme\mailroot\jane.
+                                        ' under the mail root at acme\MAILROOT\jane.
                                         Try
                                             'Add directories
                                             System.IO.Directory.CreateDirectory(FolderBase & "\Sent Items")
