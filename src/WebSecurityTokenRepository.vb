@@ -47,6 +47,7 @@ Public Class WebSecurityTokenRepository
         Dim tokenFile As FileInfo
 
         tokenFile = GetTokenFile(Token, Mailbox, Postoffice)
+        If Not tokenFile.Exists Then Return 2
         DiscardToken = 1
 
         Try
@@ -166,7 +167,9 @@ Public Class WebSecurityTokenRepository
         ' parent directory.
         If name.Trim("."c, " "c).Length = 0 Then Return False
 
-        Return name.IndexOfAny(Path.GetInvalidFileNameChars()) < 0
+        ' A backslash is refused too: on some platforms it is not an invalid file name character,
+        ' yet the paths built here take it as a folder separator.
+        Return name.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 AndAlso name.IndexOf("\"c) < 0
 
     End Function
 

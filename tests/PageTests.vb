@@ -52,11 +52,19 @@ Public Class PageScriptsTests
         Call New Utilities().CloseDialog(Response)
         Assert.Equal("<html><body onload='self.close();'></body></html>", Output.ToString())
 
-        Dim oPage As New UI.Page
+        ' The control sits in a naming container, as in a user control; the page renders its form.
+        Dim oPage As New UI.Page With {.EnableEventValidation = False}
+        Dim oForm As New UI.HtmlControls.HtmlForm With {.ID = "Edit"}
+        Dim oDetails As New UI.UserControl With {.ID = "Details"}
         Dim oControl As UI.Control = New UI.WebControls.TextBox With {.ID = "Mailbox"}
-        oPage.Controls.Add(oControl)
+        oPage.Controls.Add(oForm)
+        oForm.Controls.Add(oDetails)
+        oDetails.Controls.Add(oControl)
         Call New Utilities().Control_SetFocus(oPage, oControl)
-        Assert.True(oPage.ClientScript.IsStartupScriptRegistered("SetFocus"))
+        Dim oHtml As New IO.StringWriter
+        oForm.RenderControl(New UI.HtmlTextWriter(oHtml))
+        Assert.Contains("id=""Details_Mailbox""", oHtml.ToString())
+        Assert.Contains("document.getElementById('Details_Mailbox')", oHtml.ToString())
     End Sub
 
 End Class

@@ -141,19 +141,23 @@ Public Class DirectoryTests
 
     <Fact>
     Public Sub FilterTableKeepsMatchingRows()
-        Dim DT As New Data.DataTable
-        DT.Columns.Add("FullName")
-        For Each sName As String In {"Smith", "Jones", "Smythe", "Brown", Nothing}
-            DT.Rows.Add(sName)
+        ' Rows as a page adds them, and rows accepted as a data adapter leaves them.
+        For Each bAccepted As Boolean In {False, True}
+            Dim DT As New Data.DataTable
+            DT.Columns.Add("FullName")
+            For Each sName As String In {"Smith", "Jones", "Smythe", "Brown", Nothing}
+                DT.Rows.Add(sName)
+            Next
+            If bAccepted Then DT.AcceptChanges()
+            Dim d As New Directory
+            d.FilterTable(DT, "Sm*")
+            Assert.Equal(5, DT.Rows.Count)
+            d.Filter = "on"
+            d.FilterTable(DT, "Sm*")
+            Assert.Equal({"Smith", "Smythe", ""}, DT.Rows.Cast(Of Data.DataRow).Select(Function(r) If(TypeOf r(0) Is DBNull, "", CStr(r(0)))).ToArray())
+            d.FilterTable(DT, "X*")
+            Assert.Equal(1, DT.Rows.Count)
         Next
-        Dim d As New Directory
-        d.FilterTable(DT, "Sm*")
-        Assert.Equal(5, DT.Rows.Count)
-        d.Filter = "on"
-        d.FilterTable(DT, "Sm*")
-        Assert.Equal({"Smith", "Smythe", ""}, DT.Rows.Cast(Of Data.DataRow).Select(Function(r) If(TypeOf r(0) Is DBNull, "", CStr(r(0)))).ToArray())
-        d.FilterTable(DT, "X*")
-        Assert.Equal(1, DT.Rows.Count)
     End Sub
 
     <Fact>

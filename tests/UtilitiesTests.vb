@@ -33,7 +33,8 @@ Public Class StringHelpersTests
     Public Sub FormatsDatesAndAddresses()
         Dim u As New Utilities
         Dim oCulture = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.InvariantCulture
+        ' Under en-GB the week starts on Monday.
+        Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-GB")
         Try
             Assert.Equal("Tue, 15 Dec 2026 9:5:7 +00:00", u.Date_FormatMailTime(#12/15/2026 9:05:07 AM#))
         Finally
@@ -64,7 +65,7 @@ Public Class StringHelpersTests
         Assert.Equal("acme.com", u.GetAccountFromHostName("mail.acme.com"))
         SetValue("SOFTWARE\CylaTia\CylaTia\Services\Webmail", "Host Resolution Mode", 1)
         Assert.Equal("acme", u.GetAccountFromHostName("mail.acme.com"))
-        Assert.Equal("", u.GetAccountFromHostName("mail.other.com"))
+        Assert.Equal("other.com", u.GetAccountFromHostName("mail.other.com"))
     End Sub
 
 End Class
@@ -140,8 +141,8 @@ Public Class ImageAndZipTests
             oBitmap.Save(Root & "/logo.png", Drawing.Imaging.ImageFormat.Png)
         End Using
         IO.File.WriteAllText(Root & "/logo.gif", "not an image")
-        Assert.True(Utilities.IsValidImage(Root & "/logo.png"))
-        Assert.False(Utilities.IsValidImage(Root & "/logo.gif"))
+        Assert.True(Utilities.IsValidImage(Root & "\logo.png"))
+        Assert.False(Utilities.IsValidImage(Root & "\logo.gif"))
 
         Dim oRequest As New CapturingRequest
         Dim oResponse As Web.HttpResponse = New Web.HttpContext(oRequest).Response

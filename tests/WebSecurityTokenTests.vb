@@ -16,6 +16,7 @@ Public Class WebSecurityTokenTests
         Assert.False(r.ValidateToken(sToken, "john", "acme", "10.0.0.1"))
         Assert.Equal(1, r.DiscardToken(sToken, "jane", "acme"))
         Assert.False(r.ValidateToken(sToken, "jane", "acme", "10.0.0.1"))
+        Assert.Equal(2, r.DiscardToken(sToken, "jane", "acme"))
     End Sub
 
     <Fact>
@@ -36,6 +37,12 @@ Public Class WebSecurityTokenTests
         Assert.Throws(Of ArgumentException)(Sub() r.ValidateToken("../x", "jane", "acme", ""))
         Assert.Throws(Of ArgumentException)(Sub() r.IssueToken("jane", "..", ""))
         Assert.Throws(Of ArgumentException)(Sub() r.DiscardToken("abc", ". .", "acme"))
+        ' A backslash is a folder separator in the paths built, so it may not lead to john's token.
+        Dim sJohn As String = r.IssueToken("john", "acme", "10.0.0.1")
+        Assert.Throws(Of ArgumentException)(Sub() r.ValidateToken("..\..\john\Tokens\" & sJohn, "jane", "acme", "10.0.0.1"))
+        WriteLines(ConfigDir & "/Postoffices/acme/victim.xml", "kept")
+        Assert.Throws(Of ArgumentException)(Sub() r.DiscardToken("..\..\..\victim", "jane", "acme"))
+        Assert.True(IO.File.Exists(ConfigDir & "/Postoffices/acme/victim.xml"))
     End Sub
 
 End Class

@@ -161,7 +161,7 @@ Namespace CylaTia
                 If oDomain.GetDomain Then
                     Return oDomain.AccountName
                 Else
-                    Return ""
+                    Return sHostName
                 End If
             End If
 
@@ -189,7 +189,7 @@ Namespace CylaTia
         End Function
 
         Public Function Date_GetWeekday(ByVal InDate As Date) As String
-            Date_GetWeekday = WeekdayName(Weekday(InDate), True)
+            Date_GetWeekday = WeekdayName(Weekday(InDate), True, FirstDayOfWeek.Sunday)
         End Function
 
         Public Function Date_GetMonth(ByVal InDate As Date) As String
@@ -301,7 +301,7 @@ Namespace CylaTia
             oHTML.Append("<!--" & vbCrLf)
             oHTML.Append("function SetFocus()" & vbCrLf)
             oHTML.Append("{" & vbCrLf)
-            oHTML.Append("" & vbTab & "var control = document.getElementById('" & oControl.UniqueID & "');" & vbCrLf)
+            oHTML.Append("" & vbTab & "var control = document.getElementById('" & oControl.ClientID & "');" & vbCrLf)
             oHTML.Append("" & vbTab & "if ( control != null )" & vbCrLf)
             oHTML.Append("" & vbTab & "{" & vbCrLf)
             oHTML.Append("" & vbTab & vbTab & "try {" & vbCrLf)
@@ -663,7 +663,7 @@ Namespace CylaTia
 
         Public Shared Function IsValidImage(ByVal filename As String) As Boolean
             Try
-                Dim img As System.Drawing.Image = Drawing.Image.FromFile(filename)
+                Dim img As System.Drawing.Image = Drawing.Image.FromFile(filename.Replace("\"c, IO.Path.DirectorySeparatorChar))
             Catch ex As System.OutOfMemoryException
                 'Image.FromFile throws an OutOfMemoryException
                 'if the file does not have a valid image format or

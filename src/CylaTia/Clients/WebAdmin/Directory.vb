@@ -106,13 +106,13 @@ Public Class Directory
                 End If
             End If
             If Not bInclude Then
-                DT.Rows(Row).Delete()
+                DT.Rows.RemoveAt(Row)
                 ' When the removed row was the last one, no row is left at this index.
                 If DT.Rows.Count = Row Then
                     Exit For
                 End If
                 ' Stepping back re-examines this index, which the following row occupies once the
-                ' deleted row has left the collection.
+                ' removed row has left the collection.
                 Row = Row - 1
             End If
         Next
