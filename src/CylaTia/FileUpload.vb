@@ -27,8 +27,9 @@ Public Class FileUpload
             FormDetails.Increment()
         Next
         If poSavedRequest.Files.Count > 0 Then
-            psUserFileName = poSavedRequest.Files(0).FileName
-            pbytArrContents = New System.IO.BinaryReader(poSavedRequest.Files(0).InputStream).ReadBytes(poSavedRequest.Files(0).ContentLength)
+            Dim oFile As System.Web.HttpPostedFile = poSavedRequest.Files(0)
+            psUserFileName = oFile.FileName
+            pbytArrContents = New System.IO.BinaryReader(oFile.InputStream).ReadBytes(oFile.ContentLength)
         End If
     End Sub
 
