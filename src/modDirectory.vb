@@ -267,7 +267,7 @@ Err_Handle:
     Declare Function DirectoryEntry_SetProperty_Int Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByRef PropValue As Integer) As Integer
     Declare Function DirectoryEntry_SetProperty_Dbl Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByRef PropValue As Double) As Integer
     Declare Function DirectoryEntry_GetProperty Lib "MEAIDP.DLL" (ByVal ItemKey As String, ByVal PropName As String, ByRef Result As Long, ByRef ResultSize As Integer) As Integer
-    Declare Function DirectoryEntry_FreeProperty Lib "MEAIDP.DLL" (ByVal lpResult As Long) As Integer
+    Declare Function DirectoryEntry_FreeProperty Lib "MEAIDP.DLL" (ByVal lpResult As IntPtr) As Integer
     Declare Function DirectoryEntry_GetPropertyType Lib "MEAIDP.DLL" Alias "GetPropertyType" (ByVal PropName As String) As Integer
     Declare Function Generate_DirectoryLocatorID Lib "MEAIDP.DLL" (ByVal ItemKey As String, ByVal XMLParams As String) As Integer
     Declare Function DirectoryEntry_Commit Lib "MEAIDP.DLL" () As Integer

@@ -37,9 +37,9 @@ Public Module modEncoding
 
     Public Function EncodeJSSafeString(ByRef InString As String) As String
 
-        ' Only apostrophes change, to the HTML entity &#39;. Quotes, backslashes and line breaks
-        ' pass through unchanged.
-        EncodeJSSafeString = Replace(InString, "'", "&#39;")
+        ' Apostrophes and quotes become the HTML entities &#39; and &#34;; backslashes and line
+        ' breaks take their script escapes.
+        EncodeJSSafeString = Replace(Replace(Replace(Replace(Replace(InString, "\", "\\"), "'", "&#39;"), """", "&#34;"), vbCr, "\r"), vbLf, "\n")
 
     End Function
 
@@ -251,7 +251,7 @@ Public Module modEncoding
         While nInnerStart > 0
             nLoops = nLoops + 1
             If nLoops > nMAX_Loop Then
-                DecodeMIMEHeader = sOut & Mid(sWork, 1)
+                sOut = sOut & Mid(sWork, 1)
                 Exit While
             End If
 
@@ -283,7 +283,8 @@ Public Module modEncoding
                 ' sEncoding was lowercased above, so it is compared in upper case. If QP decoding
                 ' returns Nothing, the raw data text is kept.
                 If UCase(sEncoding) = "Q" Then
-                    Dim q() As Byte = AdminErrors.QuotedPrintable.DecodeToBytes(sData, False)
+                    ' In a Q word "_" stands for a space.
+                    Dim q() As Byte = AdminErrors.QuotedPrintable.DecodeToBytes(Replace(sData, "_", " "), False)
                     If q Is Nothing Then
                         sOut1 = sData
                     Else
@@ -323,7 +324,7 @@ Public Module modEncoding
 
         ' DEAL WITH THE TOKENS
 
-        DecodeMIMEHeader = Replace(sOut, "_", " ")
+        DecodeMIMEHeader = sOut
     End Function
 
 

@@ -51,7 +51,7 @@ Public Module Common
 
     Public Declare Function UnixTimeToFileTime Lib "MEAISP.DLL" (ByVal unixtime As Integer, ByRef FT As System.Runtime.InteropServices.ComTypes.FILETIME) As Integer
     Public Declare Function UnixTimeFromFileTime Lib "MEAISP.DLL" (ByRef FT As System.Runtime.InteropServices.ComTypes.FILETIME) As Integer
-    Public Declare Function StoreItem_FreeProperty Lib "MEAISP.DLL" (ByVal lpResult As Long) As Integer
+    Public Declare Function StoreItem_FreeProperty Lib "MEAISP.DLL" (ByVal lpResult As IntPtr) As Integer
     Public Declare Function FolderAdd Lib "MEAISP.DLL" (ByRef lpFolder As IFOLDERTYPE) As Integer
     Public Declare Function FolderGet Lib "MEAISP.DLL" (ByRef lpFolder As IFOLDERTYPE) As Integer
     Public Declare Function FolderRemove Lib "MEAISP.DLL" (ByRef lpFolder As IFOLDERTYPE) As Integer

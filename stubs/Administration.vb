@@ -104,6 +104,11 @@ Namespace CylaTia.Administration
             Return Outcome(1, 0)
         End Function
 
+        ''' <summary>Removes the login named UserName: 1, or 0 when there is none.</summary>
+        Public Function RemoveLogin() As Integer
+            Return Outcome(If(RemoveRows(Kind, Function(r) SameText(Col(r, 0), UserName)) > 0, 1, 0), ERROR_NOT_FOUND)
+        End Function
+
         ''' <summary>False when the password holds a control character.</summary>
         Public Shared Function IsValidPassword(ByVal Password As String, ByVal Charset As String) As Boolean
             Return Password Is Nothing OrElse Not Password.Any(Function(c) Char.IsControl(c))

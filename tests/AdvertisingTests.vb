@@ -74,6 +74,12 @@ Public Class BannerTests
         Assert.Equal(1, b.Delete("Header"))
         Assert.Equal(1, b.Delete("Header"))
         Assert.Equal("Foot,Side", Order())
+        ' A name with an apostrophe is a name like any other.
+        Assert.Equal(1, b.Add("Bob's"))
+        Assert.Equal(1, d.GetDetails("Bob's"))
+        Assert.Equal("Bob's", d.Name)
+        Assert.Equal(1, b.Delete("Bob's"))
+        Assert.Equal("Foot,Side", Order())
     End Sub
 
     <Fact>

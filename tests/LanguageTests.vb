@@ -87,6 +87,12 @@ Public Class TabBarTests
         t.SelectedIndex = 3
         Assert.Contains("onclick=""SubmitToPage('mail.aspx');return false;"">Mail</a>", t.Show(True))
         Assert.Contains("background='onend.gif' width=10", t.Show(True))
+
+        ' Two tabs may lead to the same page.
+        Dim u As New TabBar With {.Language = "EN"}
+        u.AddNode("[ME_TXT-Mail]", "mail.aspx")
+        u.AddNode("[ME_TXT-General]", "mail.aspx")
+        Assert.Contains(">General</a>", u.Show())
     End Sub
 
 End Class

@@ -53,6 +53,9 @@ Public Class UserTests
         Assert.True(oSms.SMSAddressExists("acme", "", "jane@acme.org"))
         Assert.Equal(4L, User.Create(Jane()))
 
+        Assert.Equal(User.LoginResult.LoginNotFound, User.ChangePassword("jane", "acme", "Wrong#2026", "New#2026"))
+        Assert.Equal(User.LoginResult.Success, User.ChangePassword("jane", "acme", "Jane#2026", "New#2026"))
+        Assert.Equal(User.LoginResult.LoginNotFound, User.ChangePassword("jane", "acme", "Jane#2026", "Next#2026"))
         Assert.Equal(User.LoginResult.Success, User.ChangePassword("jane", "acme", "", "New#2026"))
         Assert.Equal(1L, User.Remove("jane", "acme"))
         Assert.False(oSms.SMSAddressExists("acme", "", "jane@acme.org"))
@@ -70,6 +73,15 @@ Public Class UserTests
         Assert.Equal(21L, User.Create(Jane("Jane" & vbTab & "2026")))
         ' An unlimited mailbox skips the quota checks.
         Assert.Equal(0L, User.Create(New UserObject("john", "acme", "John#2026", "USER", 1, True, "john@example.com; j@example.com", False, 0, True, False)))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedMailboxLeavesNoLogin()
+        Using oMailbox As New CylaTia.Administration.Mailbox With {.Postoffice = "acme", .MailboxName = "jane"}
+            oMailbox.AddMailbox()
+        End Using
+        Assert.Equal(18L, User.Create(Jane()))
+        Assert.False(New CylaTia.Administration.Login().Exists("jane@acme"))
     End Sub
 
     <Fact>
@@ -150,9 +162,8 @@ Public Class DirectoryTests
             Next
             If bAccepted Then DT.AcceptChanges()
             Dim d As New Directory
-            d.FilterTable(DT, "Sm*")
+            d.FilterTable(DT, "")
             Assert.Equal(5, DT.Rows.Count)
-            d.Filter = "on"
             d.FilterTable(DT, "Sm*")
             Assert.Equal({"Smith", "Smythe", ""}, DT.Rows.Cast(Of Data.DataRow).Select(Function(r) If(TypeOf r(0) Is DBNull, "", CStr(r(0)))).ToArray())
             d.FilterTable(DT, "X*")

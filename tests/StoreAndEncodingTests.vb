@@ -17,8 +17,19 @@ Public Class EncodingTests
         Assert.Equal("Grüße", modEncoding.DecodeMIMEHeader("=?ISO-8859-1?B?R3L832U=?=", sCharset))
         Assert.Equal("Why? Café", modEncoding.DecodeMIMEHeader("Why? =?UTF-8?Q?Caf=C3=A9?=", sCharset))
         Assert.Equal("utf-8", sCharset)
+        Assert.Equal("file_name: a b_c", modEncoding.DecodeMIMEHeader("file_name: =?UTF-8?Q?a_b=5Fc?=", sCharset))
+        Assert.Equal("Café", modEncoding.DecodeMIMEHeader("=?UTF-8?Q?Café?=", sCharset))
         Assert.Equal("Cé€", modEncoding.LocalizeStringToUTFString("iso-8859-1", New Byte() {&H43, &HE9, &H80}))
         Assert.Equal(New Byte() {1, 2}, modEncoding.LocalizeStringToByteArray("no-such-charset", New Byte() {1, 2}))
+    End Sub
+
+    <Fact>
+    Public Sub DecodesQuotedPrintableAndUuencodedText()
+        Assert.Equal("ab=4", Text.Encoding.UTF8.GetString(AdminErrors.QuotedPrintable.DecodeToBytes("ab=4")))
+        Assert.Equal("aZZbYYc", Text.Encoding.UTF8.GetString(AdminErrors.QuotedPrintable.DecodeToBytes("a=ZZb=YYc")))
+        Assert.Equal("a=é", Text.Encoding.UTF8.GetString(AdminErrors.QuotedPrintable.DecodeToBytes("a=3Dé")))
+        Assert.Equal("Cat", AdminErrors.UuDecoder.DecodeChunk("0V%T", 3))
+        Assert.Equal("Cats", AdminErrors.UuDecoder.DecodeLine("$0V%T<P``"))
     End Sub
 
     <Fact>
@@ -26,6 +37,7 @@ Public Class EncodingTests
         Assert.True(modEncoding.IsB64Char(Asc("+")))
         Assert.False(modEncoding.IsB64Char(Asc("=")))
         Assert.Equal("it&#39;s", modEncoding.EncodeJSSafeString("it's"))
+        Assert.Equal("a\\b&#34;c\r\nd", modEncoding.EncodeJSSafeString("a\b""c" & vbCrLf & "d"))
         Assert.Equal("a;amp;b;at;c;lt;d;gt;", modEncoding.EncodeXMLString("a&b@c<d>"))
         Assert.Equal("a&b@c<d>", modEncoding.UnEncodeXMLString("a;amp;b;at;c;lt;d;gt;"))
         Assert.Equal("mailto;colon;x;at;y", modEncoding.EncodeXMLString("mailto:x@y"))

@@ -6,9 +6,9 @@ Public Class StringHelpersTests
     Public Sub SplitsPathsListsAndText()
         Dim u As New Utilities
         Assert.Equal("c.txt", u.File_GetFilename("C:\a\b\c.txt"))
-        Assert.Equal("", u.File_GetFilename("c.txt"))
+        Assert.Equal("c.txt", u.File_GetFilename("c.txt"))
         Assert.Equal("C:\a\b\", u.File_GetFilePathOnly("C:\a\b\c.txt"))
-        Assert.Equal("", u.File_GetFilePathOnly("C:\c.txt"))
+        Assert.Equal("C:\", u.File_GetFilePathOnly("C:\c.txt"))
         Assert.Equal("b>", Utilities.SafeWebString("<b>"))
         Assert.Equal("it\'s", u.EscapeJS("it's"))
         Assert.Equal(3, u.GetFieldCount("a;b;c", ";"))
@@ -36,7 +36,7 @@ Public Class StringHelpersTests
         ' Under en-GB the week starts on Monday.
         Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-GB")
         Try
-            Assert.Equal("Tue, 15 Dec 2026 9:5:7 +00:00", u.Date_FormatMailTime(#12/15/2026 9:05:07 AM#))
+            Assert.Equal("Tue, 15 Dec 2026 09:05:07 +0000", u.Date_FormatMailTime(#12/15/2026 9:05:07 AM#))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = oCulture
         End Try
@@ -56,7 +56,7 @@ Public Class StringHelpersTests
     Public Sub GuardsParentPathsAndResolvesHosts()
         Dim oOutput As New IO.StringWriter
         Assert.False(Utilities.IllegalParentPath("a\b"))
-        Assert.False(Utilities.IllegalParentPath("..\b"))
+        Assert.True(Utilities.IllegalParentPath("..\b"))
         Assert.True(Utilities.IllegalParentPath("..\b", New HttpResponse(oOutput)))
         Assert.Equal("Invalid Path Supplied", oOutput.ToString())
 

@@ -62,7 +62,7 @@ Friend Module ErrorText
             Case ERROR_INVALIDGROUPNAME
                 GetErrorMessage = "Error (" & 7000 + errorCode & "): You must enter a valid group name."
             Case ERROR_INVALIDMAILBOXNAME
-                GetErrorMessage = "Error (" & 7000 + errorCode & "): You must enter a valid group name."
+                GetErrorMessage = "Error (" & 7000 + errorCode & "): You must enter a valid mailbox name."
             Case ERROR_INVALIDMAILBOXSIZE
                 GetErrorMessage = "Error (" & 7000 + errorCode & "): You must enter enter a mailbox size which is less than the quota specified by your administrator."
             Case ERROR_DUPLICATEDOMAIN

@@ -133,7 +133,7 @@ Namespace AdminErrors
         ''' <summary>
         ''' Decodes into bytes. Escapes at 160 and above are copied as raw bytes. Quote, ampersand
         ''' and "&lt;" (only "&lt;" when escapeLessThanOnly is set) become "&amp;#NN;" bytes.
-        ''' Literal text between escapes is written as UTF-8.
+        ''' Literal text is written as UTF-8.
         ''' </summary>
         Public Function DecodeToBytes(ByVal text As String, Optional ByVal escapeLessThanOnly As Boolean = False) As Byte()
             Dim escapeNext As Boolean
@@ -160,6 +160,8 @@ Namespace AdminErrors
             position = text.IndexOf("=", 0) + 1
             If position > 0 Then
                 Do While position > 0
+                    ' An "=" with fewer than two characters after it is left to the tail below.
+                    If position + 2 > text.Length Then Exit Do
                     hexText = text.Substring(CInt(position), 2)
                     If IsNumeric("&H" & hexText) Then
                         If CLng("&H" & hexText) >= 160 Then
@@ -223,11 +225,11 @@ Namespace AdminErrors
                             outPos = outPos + 1
                         End If
                     Else
-                        ' Once reached, On Error Resume Next stays in effect for the rest of the
-                        ' function. Non-hex characters after "=" lose the "=" but stay in the
-                        ' text, and the search restarts from its start.
+                        ' On Error Resume Next holds only for this step. Non-hex characters after
+                        ' "=" lose the "=" but stay in the text, and the search restarts from its
+                        ' start.
                         On Error Resume Next
-                        Dim sContent As String
+                        Dim sContent As String = ""
                         sContent = Chr(CInt("&H" & hexText))
                         If Err.Number <> 0 Then
                             Err.Clear()
@@ -248,13 +250,16 @@ Namespace AdminErrors
                         Else
                             text = Left(text, CInt(position - 1)) & sContent & Right(text, CInt(text.Length - position - 2))
                         End If
+                        On Error GoTo 0
                     End If
                     position = InStr(1, text, "=")
                 Loop
                 If Len(text) > 0 Then
-                    If UBound(output) < outPos + text.Length Then ReDim Preserve output(UBound(output) + text.Length + 1)
-                    For index = 1 To text.Length
-                        output(CInt(outPos)) = Asc(Mid(text, CInt(index), 1))
+                    ' The text after the last escape is written as UTF-8, like the text before each.
+                    chunk = System.Text.Encoding.UTF8.GetBytes(text)
+                    If UBound(output) < outPos + chunk.Length Then ReDim Preserve output(UBound(output) + chunk.Length + 1)
+                    For index = 0 To UBound(chunk)
+                        output(CInt(outPos)) = chunk(CInt(index))
                         outPos = outPos + 1
                     Next
                 End If
@@ -268,13 +273,10 @@ Namespace AdminErrors
                 DecodeToBytes = output
                 Return DecodeToBytes
             Else
-                ' Without any "=", each character becomes one byte via Asc. Empty text skips the
-                ' trim and returns the one-element array from the initial ReDim, holding 0.
-                For index = 1 To Len(text)
-                    output(CInt(index - 1)) = Asc(Mid(text, CInt(index), 1))
-                Next
+                ' Without any "=", the text is written as UTF-8. Empty text returns the
+                ' one-element array from the initial ReDim, holding 0.
                 If length > 0 Then
-                    ReDim Preserve output(length - 1)
+                    output = System.Text.Encoding.UTF8.GetBytes(text)
                 End If
                 DecodeToBytes = output
                 Return DecodeToBytes

@@ -22,9 +22,12 @@ Module UuDecoder
 
         ReDim bytInClear(2)
         ReDim bytInCipher(Len(strBase64String))
-        ReDim bytPadding(Len(strPadding))
+        ' Every group of four characters gives three bytes, so a last group may run two bytes past
+        ' the count.
+        ReDim bytPadding(Len(strPadding) + 2)
 
-        bytInCipher = System.Text.Encoding.Unicode.GetBytes(strBase64String)
+        ' One byte for each character, so iPos indexes both.
+        bytInCipher = System.Text.Encoding.GetEncoding(28591).GetBytes(strBase64String)
 
         ' decode the string
         For iPos As Short = 0 To Len(strBase64String) - 1 Step 4
@@ -60,10 +63,10 @@ Module UuDecoder
             'The last 2 bits of the third 6-bit grouping become the first 2 bits of the third byte
             'The fourth 6-bit grouping becomes the last 6 bits of the third byte
             bytInClear(2) = CByte(((b3 Mod 4) * 64) + b4)
-            RtlMoveMemory(bytPadding(CInt(iPos / 4 * 3)), bytInClear(0), 3)
+            Array.Copy(bytInClear, 0, bytPadding, CInt(iPos / 4 * 3), 3)
         Next
 
-        RtlMoveMemory(strPadding, bytPadding(0), Len(strPadding))
+        strOrigString = System.Text.Encoding.GetEncoding(28591).GetString(bytPadding, 0, Len(strPadding))
         Return strOrigString
     End Function
 
@@ -78,9 +81,9 @@ Module UuDecoder
         Dim Result As String = ""
 
         If Not (Reading) Then
-            ' Drops leading characters one at a time until "begin" starts the text or five or
-            ' fewer characters remain.
-            Do While LCase(Not (Left(Line, 5) = "begin")) And (Len(Line) > 5)      'rausforschen, wo der Decodervorspann losgeht
+            ' Drops leading characters one at a time until "begin", in any case, starts the text or
+            ' five or fewer characters remain.
+            Do While Not (LCase(Left(Line, 5)) = "begin") And (Len(Line) > 5)      'rausforschen, wo der Decodervorspann losgeht
                 Line = Right(Line, Len(Line) - 1)
             Loop
             If Not (LCase(Left(Line, 5)) = "begin") Then ProcessSection = False : Exit Function      'war keine kodierte Zeile
@@ -142,7 +145,8 @@ Module UuDecoder
 
         ReDim b1(Len(lContent) / 4 * 3)
 
-        For i = 0 To (Len(lContent) / 4) - 1
+        ' Whole groups of four only; a short last group is left out.
+        For i = 0 To (Len(lContent) \ 4) - 1
             ' first, trans-code all the 96... these are only there to
             ' pad out short lines... 96 is like SPACE
             ' so trans-coding these to SPACE is acceptable
@@ -187,7 +191,7 @@ Module UuDecoder
 
         Dim lngLen As Integer = Len(strIn)
         ReDim bytOut(lngLen - 1)
-        MoveMemory(bytOut(0), strIn, lngLen)
+        System.Text.Encoding.GetEncoding(28591).GetBytes(strIn, 0, lngLen, bytOut, 0)
 
     End Sub
 
@@ -198,7 +202,7 @@ Module UuDecoder
         If LBound(bytByte) > 0 Then Exit Sub
         Dim lngLen As Integer = UBound(bytByte) + 1
         strOut = New String(Chr(0), lngLen)
-        MoveMemory(strOut, bytByte(0), lngLen)
+        strOut = System.Text.Encoding.GetEncoding(28591).GetString(bytByte, 0, lngLen)
 
     End Sub
 

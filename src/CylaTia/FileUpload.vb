@@ -171,7 +171,7 @@ Public Class FileUpload
         sArray = Split(a, "\")
         lAdd = LBound(sArray)
         lUbound = UBound(sArray) - 1
-        If lUbound > LBound(sArray) Then
+        If lUbound >= LBound(sArray) Then
             For lCount = lAdd To lUbound
                 sPath = sPath & sArray(lCount) & "\"
             Next
@@ -240,6 +240,7 @@ Public Class FileUpload
         Exit Function
 HandleError:
         psError = Err.Description
+        FileClose(lFreeFile)
     End Function
 
     Public Function GetFilename(ByRef sPath As String) As String

@@ -106,8 +106,8 @@ Public Class TabBar
     End Function
 
     Public Sub AddNode(ByRef Title, ByRef URL)
-        Me.Titles.Add(Title, Title)
-        Me.URLs.Add(URL, URL)
+        Me.Titles.Add(Title)
+        Me.URLs.Add(URL)
     End Sub
 
 End Class

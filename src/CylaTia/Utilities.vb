@@ -134,7 +134,7 @@ Namespace CylaTia
             'Find the last element in the split array
             pos = UBound(Parts)
 
-            File_GetFilename = IIf(pos = 0, "", Parts(pos))
+            File_GetFilename = Parts(pos)
         End Function
 
         Public Function GetAccountFromHostName(ByVal sHostName As String) As String
@@ -178,7 +178,7 @@ Namespace CylaTia
             Lo = LBound(Parts)
             Hi = UBound(Parts) - 1
 
-            If Hi > LBound(Parts) Then
+            If Hi >= LBound(Parts) Then
                 For idx = Lo To Hi
                     Out &= Parts(idx) & "\"
                 Next
@@ -199,8 +199,7 @@ Namespace CylaTia
         Public Function Date_FormatMailTime(ByRef CurrentDateTime As Date) As String
             Return Date_GetWeekday(CurrentDateTime) & ", " & _
                 Day(CurrentDateTime) & " " & Date_GetMonth(CurrentDateTime) & " " & _
-                Year(CurrentDateTime) & " " & Hour(CurrentDateTime) & ":" & _
-                Minute(CurrentDateTime) & ":" & Second(CurrentDateTime) & " +00:00"
+                Year(CurrentDateTime) & " " & Format(CurrentDateTime, "HH:mm:ss") & " +0000"
         End Function
 
         Public Shared Function SafeWebString(ByVal sIn As String) As String
@@ -348,7 +347,7 @@ Namespace CylaTia
             End If
 
             If Len(EMailAddress) > 0 Then
-                If InStr(1, EMailAddress, "@") = 0 Then
+                If InStr(2, EMailAddress, "@") = 0 Or Right(EMailAddress, 1) = "@" Then
                     ValidMailEmailAddress = False
                     Exit Function
                 End If
@@ -644,10 +643,12 @@ Namespace CylaTia
             Dim bIllegalParentPath As Boolean = False
             If String.IsNullOrEmpty(sPathElement) Then Exit Function
 
-            If sPathElement.Contains("..") AndAlso Not Response Is Nothing Then
-                Response.Write("Invalid Path Supplied")
-                Response.End()
+            If sPathElement.Contains("..") Then
                 bIllegalParentPath = True
+                If Not Response Is Nothing Then
+                    Response.Write("Invalid Path Supplied")
+                    Response.End()
+                End If
             End If
 
             Return bIllegalParentPath
@@ -690,8 +691,7 @@ Namespace CylaTia
                     End Using
                     WriteBufferAsZip = True
                 Catch ex As Exception
-                    'temp recording of error code when flushing remaing data to output
-                    WriteBufferAsZip = True
+                    WriteBufferAsZip = False
                 End Try
             End If
 
@@ -714,8 +714,7 @@ Namespace CylaTia
                     End Using
                     WriteFileAsZip = True
                 Catch ex As Exception
-                    'temp recording of error code when flushing remaing data to output
-                    WriteFileAsZip = True
+                    WriteFileAsZip = False
                 End Try
             End If
 

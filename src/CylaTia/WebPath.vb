@@ -69,13 +69,12 @@ Public Class WebPath
         Dim qDirPath As String = oRequest.Path
 
         'find the word (Forms) after the application name in the virtual directory path
-        wordPosn = InStr(LCase(qDirPath), LCase(FORMS_WORD), CompareMethod.Text)
+        wordPosn = InStr(LCase(qDirPath), "/" & LCase(FORMS_WORD) & "/", CompareMethod.Text)
         If wordPosn > 0 Then
-            vDirNamePos = wordPosn
+            vDirNamePos = wordPosn + 1
             ' InStr is 1-based, so Left keeps "Forms" plus one more character. For example,
-            ' "/meadmin/Forms/x.aspx" finds position 10 and returns "/meadmin/Forms/". The first
-            ' match is used, ignoring case, so an earlier segment such as "/platforms/" matches
-            ' first.
+            ' "/meadmin/Forms/x.aspx" finds position 10 and returns "/meadmin/Forms/". Only a whole
+            ' "/Forms/" segment matches, ignoring case, so "/platforms/" does not.
             GetFormsWebPath = Left(qDirPath, (vDirNamePos + FORMS_WORD_LEN))
             Exit Function
         End If

@@ -31,6 +31,7 @@ Public Class Features
 
     StrLen = Len(Str)
     If StrLen = 0 Then
+      ReDim Bytes(-1)
       Exit Function
     End If
     ReDim Bytes(StrLen * 3 - 1)
@@ -341,11 +342,9 @@ L0:
       Stream = IO.File.OpenText(szFileName)
       Do Until Stream.Peek() = -1
         szData = Stream.ReadLine
-        ' This is a prefix match with no tab required, so "site" also matches a line for "site2".
-        ' The first match wins. An empty SiteName matches the first line, because InStr returns 1
-        ' for an empty search string.
-        If InStr(1, szData, SiteName, CompareMethod.Binary) = 1 Then
-          ' With no tab, InStr gives 0 and the whole line is returned.
+        ' The line must start with the site name and a tab, so "site" does not match a line for
+        ' "site2". The first match wins.
+        If InStr(1, szData, SiteName & vbTab, CompareMethod.Binary) = 1 Then
           Result = Mid(szData, InStr(1, szData, vbTab, CompareMethod.Binary) + 1)
           Exit Do
         End If
@@ -446,8 +445,8 @@ L0:
       Stream = IO.File.OpenText(szFileName)
       Do Until Stream.Peek() = -1
         szData = Stream.ReadLine
-        ' Prefix match, as in GetSiteSkinName.
-        If InStr(1, szData, SiteName, CompareMethod.Binary) = 1 Then
+        ' The site name and a tab, as in GetSiteSkinName.
+        If InStr(1, szData, SiteName & vbTab, CompareMethod.Binary) = 1 Then
           Result = Mid(szData, InStr(1, szData, vbTab, CompareMethod.Binary) + 1)
           Exit Do
         End If
@@ -474,7 +473,7 @@ L0:
       Stream = IO.File.OpenText(szFileName)
       Do Until Stream.Peek() = -1
         szData = Stream.ReadLine
-        If InStr(1, szData, Key, CompareMethod.Binary) = 1 Then
+        If InStr(1, szData, Key & vbTab, CompareMethod.Binary) = 1 Then
           Result = Mid(szData, InStr(1, szData, vbTab, CompareMethod.Binary) + 1)
           Exit Do
         End If

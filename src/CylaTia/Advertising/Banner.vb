@@ -226,10 +226,12 @@ Namespace CylaTia.Advertising
 
     Private Function SelectBannerNode(ByRef objDOM As XmlDocument, ByVal BannerName As String) As XmlNode
       ' Files must have a BANNERS root, which Campaign.Add writes. If IDs repeat, only the first
-      ' match is returned.
-      Dim query As String = "//BANNERS/BANNER[@ID='" + BannerName + "']"
-      Dim backupFolderNode As XmlNode = objDOM.SelectSingleNode(query)
-      Return backupFolderNode
+      ' match is returned. The name is compared as a value, never written into the query.
+      Dim query As String = "//BANNERS/BANNER"
+      For Each backupFolderNode As XmlNode In objDOM.SelectNodes(query)
+        If String.Equals(backupFolderNode.Attributes.GetNamedItem(BP_NAME)?.Value, BannerName) Then Return backupFolderNode
+      Next
+      Return Nothing
     End Function
 
     Private Function SelectXNode(ByRef node As XmlNode, ByVal name As String, Optional ByVal CreateIfNeeded As Boolean = False, Optional ByRef objDOM As XmlDocument = Nothing) As XmlNode

@@ -85,9 +85,8 @@ Public Class Directory
 
         Dim bInclude As Boolean = True
         Dim Row As Integer
-        ' Whether to filter depends on the Filter field, but the pattern applied below is the
-        ' Filter argument.
-        bFilterSet = (Len(Me.Filter) > 0)
+        ' An empty Filter argument keeps every row.
+        bFilterSet = (Len(Filter) > 0)
         For Row = 0 To DT.Rows.Count - 1
             ' The loop bound is fixed when the loop starts, so after removals the index can run
             ' past the end; this guard stops it there.

@@ -142,8 +142,9 @@ Namespace CylaTia.Clients.WebAdmin
 
                                     'Need to add this to the directory
                                     If oMailbox.AddMailbox() = 0 Then
-                                        'Failed to add mailbox
+                                        'Failed to add mailbox; the login added above goes with it
                                         ERRCODE = 18
+                                        oLogin.RemoveLogin()
                                     Else
                                         'Apply mailbox defaults
                                         Dim oProvision As New ProvisionCylaTia
@@ -291,7 +292,6 @@ Namespace CylaTia.Clients.WebAdmin
                 oLogin.LastAttempt = -1
                 oLogin.LastSuccessfulLogin = -1
                 oLogin.LoginAttempts = -1
-                oLogin.Password = ""
                 oLogin.Rights = ""
                 oLogin.Status = -1
                 oLogin.UserName = Administration.Mailbox.FullyQualifiedLoginID(sMailbox, sAccount)
