@@ -27,7 +27,7 @@ Module UuDecoder
         ReDim bytPadding(Len(strPadding) + 2)
 
         ' One byte for each character, so iPos indexes both.
-        bytInCipher = System.Text.Encoding.GetEncoding(28591).GetBytes(strBase64String)
+        PackBytes(strBase64String, bytInCipher)
 
         ' decode the string
         For iPos As Short = 0 To Len(strBase64String) - 1 Step 4
@@ -66,8 +66,8 @@ Module UuDecoder
             Array.Copy(bytInClear, 0, bytPadding, CInt(iPos / 4 * 3), 3)
         Next
 
-        strOrigString = System.Text.Encoding.GetEncoding(28591).GetString(bytPadding, 0, Len(strPadding))
-        Return strOrigString
+        UnpackBytes(bytPadding, strOrigString)
+        Return Left(strOrigString, Len(strPadding))
     End Function
 
 
@@ -201,7 +201,6 @@ Module UuDecoder
         ' one character per byte.
         If LBound(bytByte) > 0 Then Exit Sub
         Dim lngLen As Integer = UBound(bytByte) + 1
-        strOut = New String(Chr(0), lngLen)
         strOut = System.Text.Encoding.GetEncoding(28591).GetString(bytByte, 0, lngLen)
 
     End Sub
