@@ -223,7 +223,7 @@ Public Module modEncoding
         Dim sOut As String
         Dim nStart As Integer
         Dim nNext As Integer
-        Dim sAnd As String
+        Dim sCharset As String
         Dim nInnerStart As Integer
         Dim sEncoding As String
         nStart = 0
@@ -259,15 +259,15 @@ Public Module modEncoding
             If nStart > nInnerStart Then
 
                 ' First, get the charset and encoding
-                sAnd = LCase(AdminErrors.MimeHelpers.GetSplitPart(Mid(sWork, nInnerStart), "?", 2))
+                sCharset = LCase(AdminErrors.MimeHelpers.GetSplitPart(Mid(sWork, nInnerStart), "?", 2))
                 ' The lowercased charset is written back to the caller's variable through ByRef.
-                sHeaderCharset = sAnd
+                sHeaderCharset = sCharset
 
                 sEncoding = LCase(AdminErrors.MimeHelpers.GetSplitPart(Mid(sWork, nInnerStart), "?", 3))
 
                 sData = AdminErrors.MimeHelpers.GetSplitPart(Mid(sWork, nInnerStart), "?", 4)
 
-                If (nStart = nInnerStart - 1 + 4 + Len(sAnd) + Len(sEncoding)) Then
+                If (nStart = nInnerStart - 1 + 4 + Len(sCharset) + Len(sEncoding)) Then
                     nStart = InStr(nStart + 1, sWork, "?=")
                     If nStart <= nInnerStart Then
                         Return ""  ' no error out for invalid mime 
@@ -277,7 +277,7 @@ Public Module modEncoding
 
                 nNext = nStart + Len(sData) + 3
 
-                Dim sOut1 As String
+                Dim sDecoded As String
 
 
                 ' sEncoding was lowercased above, so it is compared in upper case. If QP decoding
@@ -286,20 +286,20 @@ Public Module modEncoding
                     ' In a Q word "_" stands for a space.
                     Dim q() As Byte = AdminErrors.QuotedPrintable.DecodeToBytes(Replace(sData, "_", " "), False)
                     If q Is Nothing Then
-                        sOut1 = sData
+                        sDecoded = sData
                     Else
-                        sOut1 = LocalizeStringToUTFString(sAnd, q)
+                        sDecoded = LocalizeStringToUTFString(sCharset, q)
                     End If
                     ' Convert it to UTF-8 because we do not care ( much )
-                    sOut = sOut & Left(sWork, nInnerStart - 1) & sOut1
+                    sOut = sOut & Left(sWork, nInnerStart - 1) & sDecoded
 
                 Else
                     ' B payloads are base64; any other encoding keeps the payload text as it stands.
                     If UCase(sEncoding) = "B" Then
                         ' Under Resume Next, a payload that is not base64 is kept as it stands.
-                        sOut1 = sData
-                        sOut1 = LocalizeStringToUTFString(sAnd, Convert.FromBase64String(sData))
-                        sOut = sOut & Left(sWork, nInnerStart - 1) & sOut1
+                        sDecoded = sData
+                        sDecoded = LocalizeStringToUTFString(sCharset, Convert.FromBase64String(sData))
+                        sOut = sOut & Left(sWork, nInnerStart - 1) & sDecoded
                     Else
                         sOut = sOut & Left(sWork, nInnerStart - 1) & sData
                     End If
@@ -344,8 +344,8 @@ Public Module modEncoding
         Try
             ' Modified base64 over UTF-16 big-endian with the '=' padding removed. For example,
             ' "é" (U+00E9) gives bytes 00 E9, then "AOk=", then "AOk".
-            Dim asciiData As Byte() = System.Text.Encoding.BigEndianUnicode.GetBytes(Str.ToCharArray)
-            sVal = System.Convert.ToBase64String(asciiData)
+            Dim utf16Data As Byte() = System.Text.Encoding.BigEndianUnicode.GetBytes(Str.ToCharArray)
+            sVal = System.Convert.ToBase64String(utf16Data)
         Catch ex As Exception
             ' If encoding fails, the input text is returned as it is.
             sVal = Str

@@ -47,7 +47,7 @@ Public Module Common
     ''' Declare passes String arguments as ANSI by default, so paths reach the native side in the
     ''' system code page.
     ''' </summary>
-    Private Declare Function CreateSystemFolder Lib "MEAISO.DLL" (ByVal p0 As String) As Integer
+    Private Declare Function CreateSystemFolder Lib "MEAISO.DLL" (ByVal sPath As String) As Integer
 
     Public Declare Function UnixTimeToFileTime Lib "MEAISP.DLL" (ByVal unixtime As Integer, ByRef FT As System.Runtime.InteropServices.ComTypes.FILETIME) As Integer
     Public Declare Function UnixTimeFromFileTime Lib "MEAISP.DLL" (ByRef FT As System.Runtime.InteropServices.ComTypes.FILETIME) As Integer
@@ -88,10 +88,10 @@ Public Module Common
             GetMailRoot = sMailRoot
             Exit Function
         End If
-        On Error GoTo L0
+        On Error GoTo Error_Handler
         GetMailRoot = RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Data Directory", "", "") & "\POSTOFFICES"
         Exit Function
-L0:
+Error_Handler:
         Err.Clear()
         On Error Resume Next
         GetMailRoot = ""

@@ -17,17 +17,17 @@ Module FileTimeHelpers
         Public wMilliseconds As Short
     End Structure
 
-    Private Declare Function FileTimeToLocalFileTime Lib "kernel32" (ByRef p0 As FileTime, _
-    ByRef p1 As FileTime) As Integer
+    Private Declare Function FileTimeToLocalFileTime Lib "kernel32" (ByRef lpFileTime As FileTime, _
+    ByRef lpLocalFileTime As FileTime) As Integer
 
-    Private Declare Function LocalFileTimeToFileTime Lib "kernel32" (ByRef p0 As FileTime, _
-    ByRef p1 As FileTime) As Integer
+    Private Declare Function LocalFileTimeToFileTime Lib "kernel32" (ByRef lpLocalFileTime As FileTime, _
+    ByRef lpFileTime As FileTime) As Integer
 
-    Private Declare Function FileTimeToSystemTime Lib "kernel32" (ByRef p0 As FileTime, _
-    ByRef p1 As SystemTime) As Integer
+    Private Declare Function FileTimeToSystemTime Lib "kernel32" (ByRef lpFileTime As FileTime, _
+    ByRef lpSystemTime As SystemTime) As Integer
 
-    Private Declare Function SystemTimeToFileTime Lib "kernel32" (ByRef p0 As SystemTime, _
-    ByRef p1 As FileTime) As Integer
+    Private Declare Function SystemTimeToFileTime Lib "kernel32" (ByRef lpSystemTime As SystemTime, _
+    ByRef lpFileTime As FileTime) As Integer
 
     ''' <summary>
     ''' Milliseconds and day of week are not set here. Callers pass a fresh structure, so both stay
@@ -65,18 +65,18 @@ Module FileTimeHelpers
     ''' </summary>
     Public Function NormalizeViaSystemTime(ByRef pdatDateTime As DateTime) As String
 
-        Dim ft As FileTime
+        Dim ftLocal As FileTime
         Dim st As SystemTime
-        Dim tm2 As New FileTime
-        Dim id As DateTime
+        Dim ftUtc As New FileTime
+        Dim dtValue As DateTime
 
-        id = pdatDateTime
-        convertToStTime(id, st)
-        SystemTimeToFileTime(st, ft)
-        LocalFileTimeToFileTime(ft, tm2)
-        FileTimeToSystemTime(tm2, st)
-        convertToDate(st, id)
-        NormalizeViaSystemTime = id.ToString
+        dtValue = pdatDateTime
+        convertToStTime(dtValue, st)
+        SystemTimeToFileTime(st, ftLocal)
+        LocalFileTimeToFileTime(ftLocal, ftUtc)
+        FileTimeToSystemTime(ftUtc, st)
+        convertToDate(st, dtValue)
+        NormalizeViaSystemTime = dtValue.ToString
 
     End Function
 
@@ -85,18 +85,18 @@ Module FileTimeHelpers
     ''' </summary>
     Public Function NormalizeViaFileTime(ByRef pdatDateTime As DateTime) As String
 
-        Dim ft As FileTime
+        Dim ftLocal As FileTime
         Dim st As SystemTime
-        Dim tm2 As New FileTime
-        Dim id As DateTime
+        Dim ftUtc As New FileTime
+        Dim dtValue As DateTime
 
-        id = pdatDateTime
-        convertToStTime(id, st)
-        SystemTimeToFileTime(st, tm2)
-        FileTimeToLocalFileTime(tm2, ft)
-        FileTimeToSystemTime(ft, st)
-        convertToDate(st, id)
-        NormalizeViaFileTime = id.ToString
+        dtValue = pdatDateTime
+        convertToStTime(dtValue, st)
+        SystemTimeToFileTime(st, ftUtc)
+        FileTimeToLocalFileTime(ftUtc, ftLocal)
+        FileTimeToSystemTime(ftLocal, st)
+        convertToDate(st, dtValue)
+        NormalizeViaFileTime = dtValue.ToString
 
     End Function
 

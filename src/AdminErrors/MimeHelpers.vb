@@ -15,7 +15,7 @@ Module MimeHelpers
         End Sub
     End Structure
 
-    Private Declare Function CoCreateGuid Lib "OLE32.DLL" (ByRef p0 As GuidValue) As Integer
+    Private Declare Function CoCreateGuid Lib "OLE32.DLL" (ByRef pGuid As GuidValue) As Integer
 
     Private Const S_OK As Int16 = &H0S
 
@@ -145,12 +145,12 @@ Error_Handler:
     ''' </summary>
     Public Function SearchInStrLoop(ByRef pstrString As Object, ByRef pstrSearch As Object) As Object
         Dim lngResult As Long = 0
-        Dim lstrTemp As Object = 0
+        Dim lPos As Object = 0
 
         Do
-            lstrTemp = InStr(lstrTemp + 1, pstrString, pstrSearch)
+            lPos = InStr(lPos + 1, pstrString, pstrSearch)
             lngResult += 1
-        Loop While (lstrTemp > 0) And (lngResult < 50)
+        Loop While (lPos > 0) And (lngResult < 50)
 
         SearchInStrLoop = lngResult
 

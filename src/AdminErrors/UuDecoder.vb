@@ -12,30 +12,30 @@ Module UuDecoder
     Private strOutputBuffer As String
     Private Reading As Boolean
 
-    Public Function DecodeLine(ByVal strBase64String As String) As String
+    Public Function DecodeLine(ByVal strEncodedLine As String) As String
         Dim strOrigString As String = String.Empty
         Dim b1, b2, b3, b4 As Short
-        Dim bytInClear(), bytInCipher(), bytPadding() As Byte
+        Dim bytDecoded(), bytEncoded(), bytOutput() As Byte
 
-        Dim strPadding As Object = Space(Asc(Left(strBase64String, 1)) - 32)
-        strBase64String = Mid(strBase64String, 2)
+        Dim strPadding As Object = Space(Asc(Left(strEncodedLine, 1)) - 32)
+        strEncodedLine = Mid(strEncodedLine, 2)
 
-        ReDim bytInClear(2)
-        ReDim bytInCipher(Len(strBase64String))
+        ReDim bytDecoded(2)
+        ReDim bytEncoded(Len(strEncodedLine))
         ' Every group of four characters gives three bytes, so a last group may run two bytes past
         ' the count.
-        ReDim bytPadding(Len(strPadding) + 2)
+        ReDim bytOutput(Len(strPadding) + 2)
 
         ' One byte for each character, so iPos indexes both.
-        PackBytes(strBase64String, bytInCipher)
+        PackBytes(strEncodedLine, bytEncoded)
 
         ' decode the string
-        For iPos As Short = 0 To Len(strBase64String) - 1 Step 4
+        For iPos As Short = 0 To Len(strEncodedLine) - 1 Step 4
             'Set b1 to the decimal representation of the 6-bit grouping
-            b1 = bytInCipher(iPos) - 32
-            b2 = bytInCipher(iPos + 1) - 32
-            b3 = bytInCipher(iPos + 2) - 32
-            b4 = bytInCipher(iPos + 3) - 32
+            b1 = bytEncoded(iPos) - 32
+            b2 = bytEncoded(iPos + 1) - 32
+            b3 = bytEncoded(iPos + 2) - 32
+            b4 = bytEncoded(iPos + 3) - 32
 
             ' special handling of pad chars
             ' we need to do this to maintain 3 byte boundaries
@@ -53,20 +53,20 @@ Module UuDecoder
             'The first 6-bit grouping becomes the first 6 bits of the first byte
             'The first 2 bits of the second 6-bit grouping become the last 2 bits of the first byte
 
-            bytInClear(0) = CByte((b1 * 4) + (b2 \ 16))
+            bytDecoded(0) = CByte((b1 * 4) + (b2 \ 16))
 
             'The last 4 bits of the second 6-bit grouping become the first 4 bits of the second byte
             'The first 4 bits of the third 6-bit grouping become the last 4 bits of the second byte
 
-            bytInClear(1) = CByte(((b2 Mod 16) * 16) + (b3 \ 4))
+            bytDecoded(1) = CByte(((b2 Mod 16) * 16) + (b3 \ 4))
 
             'The last 2 bits of the third 6-bit grouping become the first 2 bits of the third byte
             'The fourth 6-bit grouping becomes the last 6 bits of the third byte
-            bytInClear(2) = CByte(((b3 Mod 4) * 64) + b4)
-            Array.Copy(bytInClear, 0, bytPadding, CInt(iPos / 4 * 3), 3)
+            bytDecoded(2) = CByte(((b3 Mod 4) * 64) + b4)
+            Array.Copy(bytDecoded, 0, bytOutput, CInt(iPos / 4 * 3), 3)
         Next
 
-        UnpackBytes(bytPadding, strOrigString)
+        UnpackBytes(bytOutput, strOrigString)
         Return Left(strOrigString, Len(strPadding))
     End Function
 

@@ -89,12 +89,12 @@ Public Class AdminOptions
   ''' </summary>
   Public Function GetSystemOption(ByRef lScope As String, ByRef sQuery As String, ByRef sValueName As String) As String
     Try
-      Using Option_Renamed As New SystemOption
-        Option_Renamed.Scope = lScope
-        Option_Renamed.Query = sQuery
-        Option_Renamed.ValueName = sValueName
-        Option_Renamed.GetOption()
-        GetSystemOption = Option_Renamed.Value
+      Using oSysOpt As New SystemOption
+        oSysOpt.Scope = lScope
+        oSysOpt.Query = sQuery
+        oSysOpt.ValueName = sValueName
+        oSysOpt.GetOption()
+        GetSystemOption = oSysOpt.Value
       End Using
     Catch e As Exception
       GetSystemOption = ""
@@ -108,12 +108,12 @@ Public Class AdminOptions
   Public Function SetSystemOption(ByRef lScope As String, ByRef sQuery As String, ByRef sValueName As String, ByRef sValue As String) As Boolean
     SetSystemOption = False
     Try
-      Using Option_Renamed As New SystemOption
-        Option_Renamed.Scope = lScope
-        Option_Renamed.Query = sQuery
-        Option_Renamed.ValueName = sValueName
-        Option_Renamed.Value = sValue
-        Option_Renamed.SetOption()
+      Using oSysOpt As New SystemOption
+        oSysOpt.Scope = lScope
+        oSysOpt.Query = sQuery
+        oSysOpt.ValueName = sValueName
+        oSysOpt.Value = sValue
+        oSysOpt.SetOption()
         SetSystemOption = True
       End Using
     Catch e As Exception

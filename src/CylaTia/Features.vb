@@ -119,7 +119,7 @@ Public Class Features
 
     Dim Result As String = ""
 
-    On Error GoTo L0
+    On Error GoTo Error_Handler
 
     'read the available languages
     If System.IO.File.Exists(Path & "\LANGUAGES.TAB") Then
@@ -153,7 +153,7 @@ Public Class Features
       End If
       oData = Nothing
       Exit Function
-L0:
+Error_Handler:
     Else
       AvailableLanguages = ""
       Exit Function
@@ -254,7 +254,7 @@ L0:
     Dim fp As Long
     Dim fpSkin As DirectoryInfo
     Dim fpNode As DirectoryInfo
-    On Error GoTo L0
+    On Error GoTo Error_Handler
 
     ' SKINS.TAB, when present, replaces the folder listing. Its lines are joined with tabs exactly
     ' as read. Any error returns "".
@@ -289,7 +289,7 @@ L0:
     AvailableSkins = Result
     Exit Function
 
-L0:
+Error_Handler:
     On Error Resume Next
     AvailableSkins = ""
 
@@ -358,11 +358,11 @@ L0:
   End Function
   Private Function ConfigPath() As String
 
-  On Error GoTo L0
+  On Error GoTo Error_Handler
     ' On error this returns "". Callers then build paths such as "\SITE-LANGUAGE.TAB".
     Return CylaTia.Administration.RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Configuration Directory", "", "")
 
-L0:
+Error_Handler:
     Err.Clear()
     Return ""
   End Function
@@ -930,7 +930,7 @@ L0:
 
     Dim oSysOpt As New CylaTia.Administration.SystemOption()
 
-    On Error GoTo L0
+    On Error GoTo Error_Handler
 
     oSysOpt.Scope = 1
     oSysOpt.Query = sAccount
@@ -945,7 +945,7 @@ L0:
     oSysOpt = Nothing
     Return mbResult
 
-L0:
+Error_Handler:
     Return False
   End Function
 
@@ -959,7 +959,7 @@ L0:
     Dim mbResult As Boolean
 
     Dim oSysOpt As New CylaTia.Administration.SystemOption()
-    On Error GoTo L0
+    On Error GoTo Error_Handler
 
     oSysOpt.Scope = 1
     oSysOpt.Query = sAccount
@@ -975,7 +975,7 @@ L0:
 
     Return mbResult
 
-L0:
+Error_Handler:
     Return False
   End Function
 
@@ -996,14 +996,14 @@ L0:
     Dim mbResult As Boolean
 
     Dim oSysOpt As New CylaTia.Administration.SystemOption()
-    On Error GoTo L0
+    On Error GoTo Error_Handler
 
     oSysOpt.Scope = 1
     oSysOpt.Query = sAccount
     oSysOpt.ValueName = "WebAdmin-CanEditDirectoryEntries"
     oSysOpt.GetOption()
     ' The empty test uses the untrimmed value, so blank spaces fall through and deny. An error
-    ' also permits, through L0.
+    ' also permits, through Error_Handler.
     If oSysOpt.Value = "" Then
       mbResult = True
     ElseIf Trim(oSysOpt.Value) = "1" Then
@@ -1016,8 +1016,8 @@ L0:
     Return mbResult
 
 ' Reached only through an error, because the Return above exits first. The same applies to the
-' other L0 labels in this class.
-L0:
+' other Error_Handler labels in this class.
+Error_Handler:
     Return True
   End Function
 
@@ -1234,7 +1234,7 @@ L0:
     Dim mbResult As Boolean
 
     Dim oSysOpt As New CylaTia.Administration.SystemOption()
-    On Error GoTo L0
+    On Error GoTo Error_Handler
 
     oSysOpt.Scope = 1
     oSysOpt.Query = sAccount
@@ -1249,7 +1249,7 @@ L0:
     oSysOpt = Nothing
     Return mbResult
 
-L0:
+Error_Handler:
     Return False
   End Function
 

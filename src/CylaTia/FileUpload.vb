@@ -65,7 +65,7 @@ Public Class FileUpload
                 psSaveAs = VB6GetFilenameOnly(s)
                 Path = VB6GetFilePath(s)
             Else
-                psSaveAs = LTrim(s)
+                psSaveAs = TrimWhiteSpace(s)
             End If
         End Set
     End Property
@@ -141,16 +141,16 @@ Public Class FileUpload
         ResolveFileName = bPathIsValid
     End Function
 
-    Private Function VB6GetFilenameOnly(ByRef b As String) As String
+    Private Function VB6GetFilenameOnly(ByRef FullPath As String) As String
         Dim lCount As Short
         Dim sReturn As String
-        If Len(b) = 0 Then
+        If Len(FullPath) = 0 Then
             VB6GetFilenameOnly = ""
             Exit Function
         End If
         Dim sValue As String
         Dim sArray() As String
-        sArray = Split(b, "\")
+        sArray = Split(FullPath, "\")
         lCount = UBound(sArray)
 
         sValue = IIf(lCount = 0, "", sArray(lCount))
@@ -160,7 +160,7 @@ Public Class FileUpload
         VB6GetFilenameOnly = sReturn
     End Function
 
-    Private Function VB6GetFilePath(ByRef a As String) As String
+    Private Function VB6GetFilePath(ByRef FullPath As String) As String
         Dim sPath As String
         Dim sArray() As String
         Dim lCount As Short
@@ -168,7 +168,7 @@ Public Class FileUpload
         Dim lUbound As Short
         Dim RetVal As String
         sPath = ""
-        sArray = Split(a, "\")
+        sArray = Split(FullPath, "\")
         lAdd = LBound(sArray)
         lUbound = UBound(sArray) - 1
         If lUbound >= LBound(sArray) Then
@@ -180,7 +180,7 @@ Public Class FileUpload
         VB6GetFilePath = RetVal
     End Function
 
-    Private Function LTrim(ByVal MainString As String) As String
+    Private Function TrimWhiteSpace(ByVal MainString As String) As String
         Dim position As Integer
         Dim currentTest As String
         Dim length As Integer
@@ -208,7 +208,7 @@ Public Class FileUpload
             End If
             TestString = Left(TestString, position)
         End If
-        LTrim = TestString
+        TrimWhiteSpace = TestString
     End Function
 
     Public Function Save() As Boolean

@@ -176,7 +176,7 @@ Public Class SMSAddress
         Dim oSMSTable As DataTable = New DataTable("SMSAddresses")
         Dim oColumn As DataColumn
         Dim oRow As DataRow
-        Dim bAddColumn As Boolean
+        Dim bAddRow As Boolean
 
 
         With oSMSTable
@@ -194,7 +194,7 @@ Public Class SMSAddress
         If oAddressMap.FindFirstAddressMap = 1 Then
             Do
 
-                bAddColumn = False
+                bAddRow = False
 
                 If InStr(1, oAddressMap.DestinationAddress, "[SMS:") > 0 Then
 
@@ -202,19 +202,19 @@ Public Class SMSAddress
                     Dim sThisAddress As String = Me.ExtractAddressSection(oAddressMap.SourceAddress, "SMTP")
                     If Len(Filter) > 0 Then
                         If InStr(1, sThisNumber, Filter, CompareMethod.Text) > 0 Then
-                            bAddColumn = True
+                            bAddRow = True
                         Else
                             If InStr(1, sThisAddress, Filter, CompareMethod.Text) > 0 Then
-                                bAddColumn = True
+                                bAddRow = True
                             End If
                         End If
 
                     Else
-                        bAddColumn = True
+                        bAddRow = True
 
                     End If
 
-                    If bAddColumn = True Then
+                    If bAddRow = True Then
                         oRow = oSMSTable.NewRow
                         oRow.Item("Number") = sThisNumber
                         oRow.Item("Address") = sThisAddress

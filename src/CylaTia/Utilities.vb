@@ -407,8 +407,8 @@ Namespace CylaTia
         Public Shared Function ValidatePasswordPolicy(ByVal sPassword As String, ByVal sPostoffice As String, ByVal sMailbox As String, Optional ByRef sProblem As String = Nothing, Optional ByVal sLang As String = Nothing) As Long
             Dim iMixedCase As Integer
             Dim bLower, bUpper As Boolean
-            Dim l, c, s, iMiminumLength As Integer
-            Dim hasletter, hasnumber, hassymbol, r, m As Integer
+            Dim l, c, foundsymbol, iMiminumLength As Integer
+            Dim hasletter, hasnumber, hassymbol, foundletter, foundnumber As Integer
 
             ValidatePasswordPolicy = PasswordPolicyResult.Success
 
@@ -477,14 +477,14 @@ Namespace CylaTia
                 c = Asc(Mid(sPassword, l, 1))
                 If c >= 97 And c <= 122 Then
                     bLower = True
-                    r = 1
+                    foundletter = 1
                 ElseIf c >= 65 And c <= 90 Then
                     bUpper = True
-                    r = 1
+                    foundletter = 1
                 ElseIf c >= 48 And c <= 57 Then
-                    m = 1
+                    foundnumber = 1
                 ElseIf (c >= 33 And c <= 47) Or (c >= 58 And c <= 64) Or (c >= 91 And c <= 96) Or (c >= 123 And c <= 126) Then
-                    s = 1
+                    foundsymbol = 1
                 End If
             Next
 
@@ -498,7 +498,7 @@ Namespace CylaTia
             End If
 
             If hasnumber = 1 Then
-                If m = 0 Then
+                If foundnumber = 0 Then
                     If sProblem IsNot Nothing Then
                         sProblem &= "<li>" & tm.GetTokenValue("[ME_TXT-Haveatleastonenumber]", True) & "</li>"
                     End If
@@ -507,7 +507,7 @@ Namespace CylaTia
             End If
 
             If hasletter = 1 Then
-                If r = 0 Then
+                If foundletter = 0 Then
                     If sProblem IsNot Nothing Then
                         sProblem &= "<li>" & tm.GetTokenValue("[ME_TXT-Haveatleastoneletter]", True) & "</li>"
                     End If
@@ -516,7 +516,7 @@ Namespace CylaTia
             End If
 
             If hassymbol = 1 Then
-                If s = 0 Then
+                If foundsymbol = 0 Then
                     If sProblem IsNot Nothing Then
                         sProblem &= "<li>" & tm.GetTokenValue("[ME_TXT-Haveatleastonesymbol]", True) & "</li>"
                     End If

@@ -57,7 +57,7 @@ Public Class WebPath
     ''' </summary>
     Const FORMS_WORD_LEN = 5 'Length of space and the word Forms.
     Const FORMS_WORD = "Forms" 'Value to be used.
-    Dim vDirNameName As String = ""
+    Dim vDirName As String = ""
 
 
     Public Function GetFormsWebPath(ByVal oRequest As HttpRequest) As String
@@ -172,10 +172,10 @@ Public Class WebPath
     Public Function GetVirtualDirectoryName(ByVal oRequest As HttpRequest, ByVal BaseName As String, Optional ByVal DefaultValue As String = "/meadmin") As String
         ' The first result is cached per instance, and later arguments are ignored. A result of ""
         ' is not cached, so it is worked out again on every call.
-        If String.IsNullOrEmpty(vDirNameName) Then
-            vDirNameName = GetApplicationVirtualDirectoryName(oRequest, BaseName, DefaultValue)
+        If String.IsNullOrEmpty(vDirName) Then
+            vDirName = GetApplicationVirtualDirectoryName(oRequest, BaseName, DefaultValue)
         End If
-        Return vDirNameName
+        Return vDirName
     End Function
 
 End Class

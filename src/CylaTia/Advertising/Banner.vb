@@ -228,8 +228,8 @@ Namespace CylaTia.Advertising
       ' Files must have a BANNERS root, which Campaign.Add writes. If IDs repeat, only the first
       ' match is returned. The name is compared as a value, never written into the query.
       Dim query As String = "//BANNERS/BANNER"
-      For Each backupFolderNode As XmlNode In objDOM.SelectNodes(query)
-        If String.Equals(backupFolderNode.Attributes.GetNamedItem(BP_NAME)?.Value, BannerName) Then Return backupFolderNode
+      For Each bannerNode As XmlNode In objDOM.SelectNodes(query)
+        If String.Equals(bannerNode.Attributes.GetNamedItem(BP_NAME)?.Value, BannerName) Then Return bannerNode
       Next
       Return Nothing
     End Function

@@ -231,7 +231,7 @@ Public Class Directory
     Public Function GetFilteredListDataView(ByVal Postoffice As String, ByVal Filter As String) As DataView
 
 
-        Dim DropThis As Boolean
+        Dim KeepThis As Boolean
 
         Dim DV As DataView = Nothing
         Dim DT As DataTable = Nothing
@@ -261,20 +261,20 @@ Public Class Directory
 
             Do
 
-                DropThis = False
+                KeepThis = False
 
                 If Len(Filter) > 0 Then
                     ' Text comparison makes the match case-insensitive, so "ann" matches "Joanne".
                     If InStr(1, DisplayName, Filter, CompareMethod.Text) > 0 Then
-                        DropThis = True
+                        KeepThis = True
                     End If
                 Else
                     ' With an empty filter, every entry is kept.
-                    DropThis = True
+                    KeepThis = True
                 End If
 
 
-                If DropThis Then
+                If KeepThis Then
                     dr = DT.NewRow()
                     dr("DirectoryEntryID") = DirectoryEntryID
                     dr("DisplayName") = DisplayName
