@@ -9,14 +9,12 @@ Public Class WebSecurityTokenRepository
     Public Function IssueToken(ByVal Mailbox As String, ByVal Postoffice As String, UserHostAddress As String) As String
 
         Dim t As WebSecurityToken
-        Dim token As String
 
         t = New WebSecurityToken(Mailbox, Postoffice, UserHostAddress)
 
         Me.WriteToken(t)
-        token = t.Token
 
-        Return token
+        Return t.Token
 
     End Function
     Public Function ValidateToken(ByVal Token As String, ByVal Mailbox As String, ByVal Postoffice As String, _

@@ -128,14 +128,12 @@ Err_Handle:
                     ' A value that is not a date is stored as the sentinel &H7FFFFFFF (2147483647
                     ' seconds). The reader turns this sentinel back into #1/1/4501#.
                     ValInt = &H7FFFFFFF
-                    Dim ConvResult As Long
-                    ConvResult = UnixTimeToFileTime(ValInt, MyFT)
+                    UnixTimeToFileTime(ValInt, MyFT)
                 Else
                     ' Seconds since 1/1/1970 with no time zone adjustment; for example, #1/2/1970#
                     ' gives 86400.
                     ValInt = DateDiff(DateInterval.Second, #1/1/1970#, PropValue)
-                    Dim ConvResult As Long
-                    ConvResult = UnixTimeToFileTime(ValInt, MyFT)
+                    UnixTimeToFileTime(ValInt, MyFT)
                 End If
 
                 Success = DirectoryEntry_SetProperty_FT(ItemKey, PropName, MyFT)
@@ -167,7 +165,6 @@ Err_Handle:
     Public Function VB_DirectoryEntry_GetProperty(ByVal ItemKey As String, ByVal PropName As String) As Object
         Dim lpResult As Long
         Dim lpResultSize As Integer
-        Dim Myb() As Byte
         Dim Success As Long
 
         Success = DirectoryEntry_GetProperty(ItemKey, PropName, lpResult, lpResultSize)
@@ -210,7 +207,6 @@ Err_Handle:
                     End If
                 Case ME_PROPTYPE_QPSTRING
                     If lpResultSize > 1 Then
-                        ReDim Myb(0 To lpResultSize - 2)
                         Dim Bp As New System.IntPtr(lpResult)
                         Dim sTemp As String
                         ' This reads up to the first null byte; lpResultSize only decides whether
@@ -221,7 +217,6 @@ Err_Handle:
                     End If
                 Case Else
                     If (lpResultSize > 1) Then
-                        ReDim Myb(0 To lpResultSize - 2)
                         Dim Bp As New System.IntPtr(lpResult)
                         VB_DirectoryEntry_GetProperty = Runtime.InteropServices.Marshal.PtrToStringAnsi(Bp)
                         Success = DirectoryEntry_FreeProperty(lpResult)

@@ -88,10 +88,7 @@ Public Module modEncoding
         ' If XMLNode is Nothing, the error is swallowed and the result is Nothing rather than "".
         On Error Resume Next
 
-        Dim StrData As String
-
-        StrData = XMLNode.InnerText
-        GetXMLNodeText = StrData
+        GetXMLNodeText = XMLNode.InnerText
 
     End Function
     Public Function StringNeedsEncoding(sHeader As String) As Boolean
@@ -163,8 +160,7 @@ Public Module modEncoding
         If Bytes.Length > 0 Then
             ' Q encoding writes spaces as underscores; DecodeMIMEHeader turns them back into
             ' spaces.
-            Dim s As String = "=?" & sHeaderCharset & "?Q?" & Replace(AdminErrors.QuotedPrintable.EncodeBytes(Bytes, False), " ", "_") & "?="
-            EncodeMIMEHeader = s
+            EncodeMIMEHeader = "=?" & sHeaderCharset & "?Q?" & Replace(AdminErrors.QuotedPrintable.EncodeBytes(Bytes, False), " ", "_") & "?="
         Else
             EncodeMIMEHeader = sHeader
         End If

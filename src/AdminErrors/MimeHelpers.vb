@@ -33,18 +33,14 @@ Module MimeHelpers
 
 
     Public Function NewGuid() As String
-        Dim strTemp As String
-        strTemp = Guid.NewGuid.ToString
-        NewGuid = strTemp
+        NewGuid = Guid.NewGuid.ToString
     End Function
 
     ''' <summary>
     ''' Each call appends a new GUID, so every boundary is distinct while the prefix stays fixed.
     ''' </summary>
     Public Function CreateBoundary() As String
-        Dim strBoundary As String
-        strBoundary = "--=_NextPart_000_000B_" & NewGuid()
-        Return strBoundary
+        Return "--=_NextPart_000_000B_" & NewGuid()
     End Function
 
     ''' <summary>

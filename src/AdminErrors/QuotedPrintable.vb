@@ -30,7 +30,6 @@ Namespace AdminErrors
         Public Function EncodeBytes(ByVal data() As Byte, Optional ByVal encodeWhitespace As Boolean = False) As String
             Dim hexText As String
             Dim index As Long
-            Dim result As String
             Dim builder As New System.Text.StringBuilder
             Dim length As Integer
             Dim current As Byte
@@ -56,8 +55,7 @@ Namespace AdminErrors
                     AppendEncoded(builder, data(index))
                 End If
             Next
-            result = builder.ToString
-            EncodeBytes = result
+            EncodeBytes = builder.ToString
         End Function
 
         ''' <summary>
@@ -145,7 +143,6 @@ Namespace AdminErrors
             Dim position As Long
             Dim decodedByte As Byte = Nothing
             Dim output() As Byte = Nothing
-            text = text.Replace("=" & vbCrLf, "")
             text = Replace(text, "=" & vbCrLf, "")
             ' A lone "=" at the very end has no digits after it and is dropped before the scan.
             If Right(text, 1) = "=" Then text = Left(text, Len(text) - 1)

@@ -109,12 +109,10 @@ Public Class Features
   ''' <returns></returns>
   ''' <remarks></remarks>
   Public Function AvailableLanguages(ByVal HostName As String, ByVal Path As String) As String
-    Dim szData As String
     Dim szRegInfo As String
     Dim Language As String
     Dim Token As String
     Dim oData As System.IO.StreamReader
-    Dim vRC As Long
     Dim bBytes() As Byte
 
     Dim Result As String = ""
@@ -133,7 +131,7 @@ Public Class Features
           Language = AdminErrors.MimeHelpers.GetSplitPart(szRegInfo, vbTab, 1)
           Token = AdminErrors.MimeHelpers.GetSplitPart(szRegInfo, vbTab, 2)
 
-          vRC = StrToBytes(Token, bBytes)
+          StrToBytes(Token, bBytes)
           Token = BytesToStr(bBytes)
 
           If Len(Result) > 0 Then
@@ -176,11 +174,9 @@ Error_Handler:
     ' returned.
     Dim r As RegistryAccess
     Dim l_str_Data As String
-    Dim szRegInfo As String
     Dim Language As String
     Dim Token As String
     Dim oData As IO.StreamReader
-    Dim vRC As Integer
     Dim sAppDir As String
     Dim bBytes() As Byte
 
@@ -222,9 +218,9 @@ Error_Handler:
           End If
 
           If fResourceFound Then
-            vRC = StrToBytes(Token, bBytes)
+            StrToBytes(Token, bBytes)
             Token = BytesToStr(bBytes)
-            vRC = StrToBytes(Language, bBytes)
+            StrToBytes(Language, bBytes)
             Language = LCase(BytesToStr(bBytes))
             ' SortedList.Add throws on a duplicate key. Under Resume Next that line is skipped, so
             ' the first entry for a code, ignoring case, is kept.
@@ -250,7 +246,6 @@ Error_Handler:
 
     Dim szData As String
     Dim Result As String = ""
-    Dim vRC As Long
     Dim fp As Long
     Dim fpSkin As DirectoryInfo
     Dim fpNode As DirectoryInfo
@@ -1266,7 +1261,6 @@ Error_Handler:
     Dim oSysOpts As New CylaTia.Administration.SystemOption
     Try
 
-      oSysOpts = New CylaTia.Administration.SystemOption
       oSysOpts.Scope = Scope
       oSysOpts.Query = Query
       oSysOpts.ValueName = ValueName

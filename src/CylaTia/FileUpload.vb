@@ -59,7 +59,6 @@ Public Class FileUpload
         End Get
         Set(ByVal nameValue As String)
             Dim s As String
-            s = nameValue
             s = Replace(nameValue, vbLf, "")
             If InStr(s, "\", CompareMethod.Text) > 0 Then
                 psSaveAs = VB6GetFilenameOnly(s)
@@ -105,7 +104,6 @@ Public Class FileUpload
 
     Public Function ResolveFileName(ByRef FullPath As String) As Boolean
         Dim sPath As String
-        Dim sSaveFileAs As String
         Dim sSaveAs As String
         Dim bPathIsValid As Boolean
         Dim sDirChk As String
@@ -143,21 +141,15 @@ Public Class FileUpload
 
     Private Function VB6GetFilenameOnly(ByRef FullPath As String) As String
         Dim lCount As Short
-        Dim sReturn As String
         If Len(FullPath) = 0 Then
             VB6GetFilenameOnly = ""
             Exit Function
         End If
-        Dim sValue As String
         Dim sArray() As String
         sArray = Split(FullPath, "\")
         lCount = UBound(sArray)
 
-        sValue = IIf(lCount = 0, "", sArray(lCount))
-        sReturn = sValue
-
-        ' FUNCTION RESULT
-        VB6GetFilenameOnly = sReturn
+        VB6GetFilenameOnly = IIf(lCount = 0, "", sArray(lCount))
     End Function
 
     Private Function VB6GetFilePath(ByRef FullPath As String) As String
@@ -166,7 +158,6 @@ Public Class FileUpload
         Dim lCount As Short
         Dim lAdd As Short
         Dim lUbound As Short
-        Dim RetVal As String
         sPath = ""
         sArray = Split(FullPath, "\")
         lAdd = LBound(sArray)
@@ -176,8 +167,7 @@ Public Class FileUpload
                 sPath = sPath & sArray(lCount) & "\"
             Next
         End If
-        RetVal = sPath
-        VB6GetFilePath = RetVal
+        VB6GetFilePath = sPath
     End Function
 
     Private Function TrimWhiteSpace(ByVal MainString As String) As String

@@ -56,7 +56,7 @@ Public Class TabBar
 
     Private Function ShowNodes(ByRef lCount As Int32) As String
 
-        Dim sTabStart As String, sTabEnd As String
+        Dim sTabStart As String
 
         Dim sData As String = ""
         If Me.UseSubmitFunction = True Then

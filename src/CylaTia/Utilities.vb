@@ -238,7 +238,7 @@ Namespace CylaTia
         End Function
 
         Public Function FormatAddressListToHTML(ByRef AddressList As String) As String
-            Dim AddressCount, lCount As Integer
+            Dim lCount As Integer
             Dim AddressItem, AddressName, AddressEmail As String
             Dim AddressListHTML As String
             Dim sDelim As String
@@ -613,7 +613,6 @@ Namespace CylaTia
 
         Public Shared Function ConvertToMESMTPAddressList(ByVal MEAddress As String) As String
 
-            Dim l As Integer
             Dim s As String = ""
 
             'For legacy support only.
@@ -684,7 +683,6 @@ Namespace CylaTia
             WriteBufferAsZip = False
             If bBuffer.Length > 0 Then
                 Try
-                    Dim ms As New IO.MemoryStream
                     Using zipFile As New Ionic.Zip.ZipFile
                         zipFile.AddEntry(sFileName, bBuffer)
                         zipFile.Save(oResponse.OutputStream)
@@ -707,7 +705,6 @@ Namespace CylaTia
 
             If System.IO.File.Exists(sFileName) Then
                 Try
-                    Dim ms As New IO.MemoryStream
                     Using zipFile As New Ionic.Zip.ZipFile
                         zipFile.AddFile(sFileName, "")
                         zipFile.Save(oResponse.OutputStream)

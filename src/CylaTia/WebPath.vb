@@ -141,7 +141,6 @@ Public Class WebPath
 
         If lAdminLocation > 1 Then
             Dim k As Integer = lAdminLocation - 1
-            Dim l As Integer = 1
 
             While k >= 1
                 If k <= HostPos Then
@@ -149,7 +148,7 @@ Public Class WebPath
                     Return ""
                 End If
 
-                If Mid(sTempPath, k, l) = "/" Then
+                If Mid(sTempPath, k, 1) = "/" Then
                     ' Found start point. (HOST)
                     ' If found, the Alias is the start path up to the lAdminLocation path.
                     GetApplicationVirtualDirectoryName = Mid(sTempPath, k, lAdminLocation - k)

@@ -314,15 +314,13 @@ Public Class Directory
     ''' without Chr(0) is returned as it is.
     ''' </summary>
     Private Function StripString(ByVal sValue As String) As String
-        Dim tmpStr As String
         Dim pos As Integer
         pos = InStr(1, sValue, Chr(0))
         If pos > 0 Then
-            tmpStr = Left(sValue, pos - 1)
+            Return Left(sValue, pos - 1)
         Else
-            tmpStr = sValue
+            Return sValue
         End If
-        Return tmpStr
     End Function
 
     ''' <summary>
@@ -330,9 +328,7 @@ Public Class Directory
     ''' concatenation treats Nothing as empty.
     ''' </summary>
     Private Function FormatString(ByVal sValue As String) As String
-        Dim tmpStr As String
-        tmpStr = sValue & Chr(0)
-        Return tmpStr
+        Return sValue & Chr(0)
     End Function
 End Class
 End Namespace

@@ -92,8 +92,6 @@ Namespace CylaTia.Clients.WebAdmin
                     oLogin.UserName = Details.sMailbox & "@" & Details.sAccount
 
                     If Len(oLogin.UserName) > 0 Then
-                        Dim sErrorDetail As String = ""
-
                         If Not Administration.Login.IsValidPassword(Details.sPassword, "UTF8") Then
                             'Password contains invalid characters
                             ERRCODE = 21
@@ -189,7 +187,7 @@ Namespace CylaTia.Clients.WebAdmin
                                                                 oDirectory.EntryType = 1
 
                                                                 oDirectory.MailAddress = oAddress.SourceAddress
-                                                                Dim ERR As Integer = oDirectory.AddDirectory()
+                                                                oDirectory.AddDirectory()
                                                             End If
                                                         End If
                                                     End If
