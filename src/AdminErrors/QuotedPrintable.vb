@@ -159,7 +159,7 @@ Namespace AdminErrors
                 Do While position > 0
                     ' An "=" with fewer than two characters after it is left to the tail below.
                     If position + 2 > text.Length Then Exit Do
-                    hexText = text.Substring(CInt(position), 2)
+                    hexText = text.Substring(position, 2)
                     If IsNumeric("&H" & hexText) Then
                         If CLng("&H" & hexText) >= 160 Then
                             decodedByte = CByte("&H" & hexText)
@@ -185,16 +185,16 @@ Namespace AdminErrors
                         End If
                         ' Text before the "=" is written as UTF-8. An empty prefix gives an array
                         ' with upper bound -1, so the copy loop is skipped.
-                        If Len(Left(text, CInt(position - 1))) = 0 Then
+                        If Len(Left(text, position - 1)) = 0 Then
                             ReDim chunk(-1)
                         Else
-                            chunk = System.Text.Encoding.UTF8.GetBytes(Left(text, CInt(position - 1)))
+                            chunk = System.Text.Encoding.UTF8.GetBytes(Left(text, position - 1))
                         End If
                         ' The prefix and the three escape characters are cut off, so the next
                         ' search starts after this escape. For "ab=3Dcd", position 3 leaves
                         ' Right(text, 2) = "cd".
                         If (text.Length - position - 2) > 0 Then
-                            text = Right(text, CInt(text.Length - position - 2))
+                            text = Right(text, text.Length - position - 2)
                         Else
                             text = ""
                         End If
@@ -202,23 +202,23 @@ Namespace AdminErrors
                         ' reference.
                         If UBound(output) < outPos + UBound(chunk) + 6 Then ReDim Preserve output(UBound(output) + UBound(chunk) + 6)
                         For index = 0 To UBound(chunk)
-                            output(CInt(outPos)) = chunk(CInt(index))
+                            output(outPos) = chunk(index)
                             outPos = outPos + 1
                         Next
                         If escapeNext = True Then
-                            output(CInt(outPos)) = Asc("&")
+                            output(outPos) = Asc("&")
                             outPos = outPos + 1
-                            output(CInt(outPos)) = Asc("#")
+                            output(outPos) = Asc("#")
                             outPos = outPos + 1
-                            output(CInt(outPos)) = Asc(Left(hexText, 1))
+                            output(outPos) = Asc(Left(hexText, 1))
                             outPos = outPos + 1
-                            output(CInt(outPos)) = Asc(Right(hexText, 1))
+                            output(outPos) = Asc(Right(hexText, 1))
                             outPos = outPos + 1
-                            output(CInt(outPos)) = Asc(";")
+                            output(outPos) = Asc(";")
                             outPos = outPos + 1
                             escapeNext = False
                         Else
-                            output(CInt(outPos)) = decodedByte
+                            output(outPos) = decodedByte
                             outPos = outPos + 1
                         End If
                     Else
@@ -236,16 +236,16 @@ Namespace AdminErrors
                                 sContent = " "
                             End If
                             If (Len(text) - position - 2) > 0 Then
-                                text = Left(text, CInt(position - 1)) & sContent & Right(text, CInt(text.Length - position - 2))
+                                text = Left(text, position - 1) & sContent & Right(text, text.Length - position - 2)
                             Else
                                 If Right(text, 1) = "=" Then
-                                    text = Left(text, CInt(position - 1)) & sContent
+                                    text = Left(text, position - 1) & sContent
                                 Else
-                                    text = Left(text, CInt(position - 1)) & sContent & Right(text, 1)
+                                    text = Left(text, position - 1) & sContent & Right(text, 1)
                                 End If
                             End If
                         Else
-                            text = Left(text, CInt(position - 1)) & sContent & Right(text, CInt(text.Length - position - 2))
+                            text = Left(text, position - 1) & sContent & Right(text, text.Length - position - 2)
                         End If
                         On Error GoTo 0
                     End If
@@ -256,7 +256,7 @@ Namespace AdminErrors
                     chunk = System.Text.Encoding.UTF8.GetBytes(text)
                     If UBound(output) < outPos + chunk.Length Then ReDim Preserve output(UBound(output) + chunk.Length + 1)
                     For index = 0 To UBound(chunk)
-                        output(CInt(outPos)) = chunk(CInt(index))
+                        output(outPos) = chunk(index)
                         outPos = outPos + 1
                     Next
                 End If
@@ -266,7 +266,7 @@ Namespace AdminErrors
                 If outPos >= 1 Then
                     outPos = outPos - 1
                 End If
-                ReDim Preserve output(CInt(outPos))
+                ReDim Preserve output(outPos)
                 DecodeToBytes = output
                 Return DecodeToBytes
             Else
@@ -304,10 +304,10 @@ Namespace AdminErrors
                         ' Checks the last four characters up to the break column. If one is "=",
                         ' the break goes just before it so an escape isn't split. With column 76
                         ' and "=" at 75, markPos is 3 and the line is cut after 74 characters.
-                        tail = Mid(lines(lineIndex), column - 4 + 1, 4)
+                        tail = Mid(lines(lineIndex), column - NUM_CHARS_TO_INSPECT + 1, NUM_CHARS_TO_INSPECT)
                         markPos = InStr(tail, "=")
                         If markPos > 0 Then
-                            lines(lineIndex) = Left(lines(lineIndex), column - 5 + markPos) & "=" & Chr(13) & Mid(lines(lineIndex), column - 4 + markPos)
+                            lines(lineIndex) = Left(lines(lineIndex), column - NUM_CHARS_TO_INSPECT - 1 + markPos) & "=" & Chr(13) & Mid(lines(lineIndex), column - NUM_CHARS_TO_INSPECT + markPos)
                         Else
                             ' No break is added when the only character left after the column is
                             ' "=".

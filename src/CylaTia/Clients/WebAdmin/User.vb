@@ -36,12 +36,12 @@ Namespace CylaTia.Clients.WebAdmin
             ' name, 1 for the password, 8 or 14 for the quota, 7 for the redirect.
             If MailAddress.ValidMailBoxName(Details.sMailbox) = False Then
                 'Invalid Mailbox Name
-                Return 2
+                Return Errors.ERROR_NOUSERNAME
             End If
 
             If String.IsNullOrEmpty(Details.sPassword) Then
                 'Invalid Password
-                Return 1
+                Return Errors.ERROR_NOPASSWORD
             End If
 
             If (String.IsNullOrEmpty(Details.DisplayName)) Then
@@ -56,26 +56,26 @@ Namespace CylaTia.Clients.WebAdmin
             Else
                 If Details.MailboxSize <= 0 Then
                     'Invalid quota specified
-                    Return 8
+                    Return Errors.ERROR_INVALIDMAILBOXQUOTA
                 End If
 
                 'Check this size against our license
                 If User.ValidMailBoxQuota(Details.MailboxSize, Details.sAccount) = False Then
                     'quota exceeded
-                    Return 14
+                    Return Errors.ERROR_INVALIDMAILBOXSIZE
                 End If
             End If
 
             If Details.RedirectEnabled = True Then
                 If MailAddress.ValidSMTPAddressList(Details.sRedirectAddress) = False Then
                     'Invalid Redirect Address
-                    Return 7
+                    Return Errors.ERROR_INVALIDSMTPADDRESS
                 End If
             End If
 
             If Details.EnforceQuota = True And Details.MailboxSize = 0 Then
                 'Invalid quota specified
-                Return 3
+                Return Errors.ERROR_NOMAILBOXSIZE
             End If
 
             Using oLogin As New Administration.Login
@@ -94,7 +94,7 @@ Namespace CylaTia.Clients.WebAdmin
                     If Len(oLogin.UserName) > 0 Then
                         If Not Administration.Login.IsValidPassword(Details.sPassword, "UTF8") Then
                             'Password contains invalid characters
-                            ERRCODE = 21
+                            ERRCODE = Errors.ERROR_PASSWORDHASINVALIDCHARACTERS
 
                         ElseIf AdminOptions.PasswordPolicyStatus() Then
                             ' The policy message only reaches the caller when sErrorInfo was
@@ -103,19 +103,19 @@ Namespace CylaTia.Clients.WebAdmin
                             If Not String.IsNullOrEmpty(passwordpolicyfailure) Then
                                 'Password policy fail
                                 If sErrorInfo IsNot Nothing Then sErrorInfo = passwordpolicyfailure
-                                ERRCODE = 20
+                                ERRCODE = Errors.ERROR_PASSWORDDOESNOTSATISFYPOLICY
                             End If
                         End If
 
                         If ERRCODE = 0 Then
                             If oLogin.AddLogin = 0 Then
                                 'Failed to add mailbox login information
-                                ERRCODE = 6
+                                ERRCODE = Errors.ERROR_LOGINNOTCREATED
                                 ' Error 32769 from AddLogin is reported as 20, the same code as a
                                 ' failed policy check above.
                                 If oLogin.GetLastErrorCode() = 32769 Then
                                     'password does not satisfy the configured policy
-                                    ERRCODE = 20
+                                    ERRCODE = Errors.ERROR_PASSWORDDOESNOTSATISFYPOLICY
                                 End If
                             Else
                                 ERRCODE = 0
@@ -141,7 +141,7 @@ Namespace CylaTia.Clients.WebAdmin
                                     'Need to add this to the directory
                                     If oMailbox.AddMailbox() = 0 Then
                                         'Failed to add mailbox; the login added above goes with it
-                                        ERRCODE = 18
+                                        ERRCODE = Errors.ERROR_MAILBOXCREATE
                                         oLogin.RemoveLogin()
                                     Else
                                         'Apply mailbox defaults
@@ -231,7 +231,7 @@ Namespace CylaTia.Clients.WebAdmin
                     End If
                 Else
                     'A login by this name already exists
-                    ERRCODE = 4
+                    ERRCODE = Errors.ERROR_USEREXISTS
                     Return ERRCODE
                 End If
             End Using
@@ -264,7 +264,7 @@ Namespace CylaTia.Clients.WebAdmin
             ElseIf AdminOptions.PasswordPolicyStatus() Then
                 'Check to see if this password satisfies the policy
                 Dim resultcode As Long = Utilities.ValidatePasswordPolicy(sNewPassword, sAccount, sMailbox, Nothing, Nothing)
-                If resultcode <> 1 Then
+                If resultcode <> Utilities.PasswordPolicyResult.Success Then
                     FuncReturn = LoginResult.PasswordDoesNotSatisfyPolicy
                 End If
 
