@@ -25,9 +25,9 @@ Module MimeHelpers
     ''' </summary>
     Public Function GetSplitPart(ByRef pstrIn As String, ByRef pstrDelim As String, ByRef pstrPos As Integer) As String
         On Error Resume Next
-        Dim piDelim
-        piDelim = Split(pstrIn, pstrDelim)
-        GetSplitPart = piDelim(pstrPos - 1)
+        Dim sParts
+        sParts = Split(pstrIn, pstrDelim)
+        GetSplitPart = sParts(pstrPos - 1)
 
     End Function
 

@@ -134,35 +134,35 @@ Module UuDecoder
     Public Function DecodeChunk(ByVal lContent As String, ByVal iLength As Integer) As String
         Dim strOutput As String = String.Empty
         Dim i As Integer
-        Dim b1() As Byte
-        Dim b2() As Byte
+        Dim bytDecoded() As Byte
+        Dim bytEncoded() As Byte
 
         i = 0
-        b2 = Nothing
-        b1 = Nothing
+        bytEncoded = Nothing
+        bytDecoded = Nothing
 
-        PackBytes(lContent, b2)
+        PackBytes(lContent, bytEncoded)
 
-        ReDim b1(Len(lContent) / 4 * 3)
+        ReDim bytDecoded(Len(lContent) / 4 * 3)
 
         ' Whole groups of four only; a short last group is left out.
         For i = 0 To (Len(lContent) \ 4) - 1
             ' first, trans-code all the 96... these are only there to
             ' pad out short lines... 96 is like SPACE
             ' so trans-coding these to SPACE is acceptable
-            If (b2(i * 4 + 0) = 96) Then b2(i * 4 + 0) = 32
-            If (b2(i * 4 + 1) = 96) Then b2(i * 4 + 1) = 32
-            If (b2(i * 4 + 2) = 96) Then b2(i * 4 + 2) = 32
-            If (b2(i * 4 + 3) = 96) Then b2(i * 4 + 3) = 32
+            If (bytEncoded(i * 4 + 0) = 96) Then bytEncoded(i * 4 + 0) = 32
+            If (bytEncoded(i * 4 + 1) = 96) Then bytEncoded(i * 4 + 1) = 32
+            If (bytEncoded(i * 4 + 2) = 96) Then bytEncoded(i * 4 + 2) = 32
+            If (bytEncoded(i * 4 + 3) = 96) Then bytEncoded(i * 4 + 3) = 32
             ' "0V%T" decodes to "Cat". Here (48-32)*4 + (86-32)\16 = 64 + 3 = 67, which is "C".
-            b1(i * 3 + 0) = CByte(((b2(i * 4 + 0) - 32) * 4) + ((b2(i * 4 + 1) - 32) \ 16))
+            bytDecoded(i * 3 + 0) = CByte(((bytEncoded(i * 4 + 0) - 32) * 4) + ((bytEncoded(i * 4 + 1) - 32) \ 16))
             ' Mod on the raw code is safe because 32 is a multiple of 16 and of 4: 86 Mod 16 = 54
             ' Mod 16 = 6, and 6*16 + (37-32)\4 = 97, which is "a".
-            b1(i * 3 + 1) = CByte(((b2(i * 4 + 1) Mod 16) * 16) + ((b2(i * 4 + 2) - 32) \ 4))
-            b1(i * 3 + 2) = CByte(((b2(i * 4 + 2) Mod 4) * 64) + (b2(i * 4 + 3) - 32))
+            bytDecoded(i * 3 + 1) = CByte(((bytEncoded(i * 4 + 1) Mod 16) * 16) + ((bytEncoded(i * 4 + 2) - 32) \ 4))
+            bytDecoded(i * 3 + 2) = CByte(((bytEncoded(i * 4 + 2) Mod 4) * 64) + (bytEncoded(i * 4 + 3) - 32))
         Next
 
-        UnpackBytes(b1, strOutput)
+        UnpackBytes(bytDecoded, strOutput)
 
         Return Left(strOutput, iLength)
     End Function

@@ -109,7 +109,7 @@ Public Class Features
   ''' <returns></returns>
   ''' <remarks></remarks>
   Public Function AvailableLanguages(ByVal HostName As String, ByVal Path As String) As String
-    Dim szRegInfo As String
+    Dim szLine As String
     Dim Language As String
     Dim Token As String
     Dim oData As System.IO.StreamReader
@@ -127,9 +127,9 @@ Public Class Features
       oData = System.IO.File.OpenText(Path & "\LANGUAGES.TAB")
       If Err.Number = 0 Then
         Do Until oData.Peek = -1
-          szRegInfo = oData.ReadLine
-          Language = AdminErrors.MimeHelpers.GetSplitPart(szRegInfo, vbTab, 1)
-          Token = AdminErrors.MimeHelpers.GetSplitPart(szRegInfo, vbTab, 2)
+          szLine = oData.ReadLine
+          Language = AdminErrors.MimeHelpers.GetSplitPart(szLine, vbTab, 1)
+          Token = AdminErrors.MimeHelpers.GetSplitPart(szLine, vbTab, 2)
 
           StrToBytes(Token, bBytes)
           Token = BytesToStr(bBytes)
@@ -498,7 +498,7 @@ Error_Handler:
     ' Returns 1 only when the postoffice is found, its Status is 1, and WebMail is permitted at
     ' both postoffice and mailbox scope. If the lookup does not return 1, that code is returned
     ' as-is. If the Status is not 1, the Status value is returned. Any exception returns 0.
-    Dim pb_Result As Integer
+    Dim nResult As Integer
 
     Try
       Using oSysOpt As New CylaTia.Administration.SystemOption()
@@ -511,41 +511,41 @@ Error_Handler:
             .Name = sAccount
             .Status = -1
           End With
-          pb_Result = oPO.GetPostoffice()
+          nResult = oPO.GetPostoffice()
 
-          If (pb_Result = 1) Then
+          If (nResult = 1) Then
             ' Check Postoffice Status
-            pb_Result = CInt(oPO.Status)
+            nResult = CInt(oPO.Status)
           End If
 
 
           ' Check if the feature is enabled
-          If (pb_Result = 1) Then
+          If (nResult = 1) Then
             oSysOpt.Scope = 1
             oSysOpt.Query = sAccount
             oSysOpt.ValueName = "WebMail"
             ' A WebMail option that cannot be read counts as permitted. Only a stored value other
             ' than "1" turns it off.
             If (oSysOpt.GetOption() <> 1) Then
-              pb_Result = 1
+              nResult = 1
             ElseIf (Trim(oSysOpt.Value) = "1") Then
-              pb_Result = 1
+              nResult = 1
             Else
-              pb_Result = 0
+              nResult = 0
             End If
 
-            If (pb_Result = 1) Then
+            If (nResult = 1) Then
               oSysOpt.Scope = 2
               ' Scope 2 is queried as account/mailbox, so a mailbox setting can switch off WebMail
               ' that the postoffice allows.
               oSysOpt.Query = sAccount & "/" & sMailbox
               oSysOpt.ValueName = "WebMail"
               If (oSysOpt.GetOption() <> 1) Then
-                ' A stored "1" at mailbox scope takes the empty branch and leaves pb_Result at 1.
-                pb_Result = 1
+                ' A stored "1" at mailbox scope takes the empty branch and leaves nResult at 1.
+                nResult = 1
               ElseIf (Trim(oSysOpt.Value) = "1") Then
               Else
-                pb_Result = 0
+                nResult = 0
               End If
 
             End If
@@ -554,7 +554,7 @@ Error_Handler:
 
         End Using
       End Using
-      Return pb_Result
+      Return nResult
     Catch ex As Exception
       Return 0
     End Try
